@@ -107,7 +107,7 @@ Public Class ucValueFielditem
                 Return "Position Y"
             Case FilesToCsv.AvailableValues.PositionZ
                 Return "Position Z"
-            Case FilesToCsv.AvailableValues.KP
+            Case FilesToCsv.AvailableValues.MetricKP
                 Return "KP"
             Case FilesToCsv.AvailableValues.DCC
                 Return "DCC"
@@ -167,7 +167,7 @@ Public Class ucValueFielditem
                 IsToggleVisible = Visibility.Collapsed
                 IsFormatVisible = Visibility.Visible
             ' Only KP gets three decimals and a visible m/km switch.
-            Case AvailableValues.KP 'KP
+            Case AvailableValues.MetricKP 'KP
                 FormatString = "0.000"
                 IsMetric = True
                 IsToggleVisible = Visibility.Visible

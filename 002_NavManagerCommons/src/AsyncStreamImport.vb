@@ -1,7 +1,7 @@
 Imports System.IO
-Imports ValrelioTerrain
-Imports ValrelioRoute
-Imports ValrelioStringFormats
+Imports JakTerrain
+Imports JakRoute
+Imports JakStringFormats
 
 ''' <summary>
 ''' Runs each parser on a background task. The delimited and P1/90 parsers read through a

@@ -17,8 +17,8 @@ Public Class AsyncTrackEdit
     ''' </summary>
     Public Class EditSettings
         Public TrackFiles As List(Of TrackLine)
-        Public RefRoute As ValrelioRoute.Route
-        Public RefTerrain As ValrelioTerrain.Grid
+        Public RefRoute As JakRoute.Route
+        Public RefTerrain As JakTerrain.Grid
 
         Public SpikeTollerance As Double
         Public SpikeRange As Integer
@@ -285,7 +285,7 @@ Public Class AsyncTrackEdit
 
                 ' alldata is updated in place, so later points in the same pass already see
                 ' smoothed neighbours on their left.
-                alldata(i) = ValrelioMathLib.Values.Average(tempData)
+                alldata(i) = JakMathLib.Values.Average(tempData)
 
             Next
         Next
@@ -330,7 +330,7 @@ Public Class AsyncTrackEdit
                     futureData(j) = OriginalData(posValue + j)
                 Next j
 
-                futureTrend = ValrelioMathLib.Values.Trend(futureData)
+                futureTrend = JakMathLib.Values.Trend(futureData)
 
                 ' The band is trend*(1-tol) to trend*(1+tol), ordered by sign: trend 2 with
                 ' tolerance 0.5 gives 1 to 3, trend -2 gives -3 to -1.
@@ -354,7 +354,7 @@ Public Class AsyncTrackEdit
                     pastData(j) = OriginalData(posValue - (Range - 1) + j)
                 Next
 
-                pastTrend = ValrelioMathLib.Values.Trend(pastData)
+                pastTrend = JakMathLib.Values.Trend(pastData)
 
                 If pastTrend >= 0 Then
                     pastLowerLimit = Math.Abs(pastTrend) - Math.Abs(pastTrend) * Tollerance
@@ -381,8 +381,8 @@ Public Class AsyncTrackEdit
                     pastData(j) = OriginalData(posValue - j)
                 Next
 
-                futureTrend = ValrelioMathLib.Values.Trend(futureData)
-                pastTrend = ValrelioMathLib.Values.Trend(pastData)
+                futureTrend = JakMathLib.Values.Trend(futureData)
+                pastTrend = JakMathLib.Values.Trend(pastData)
 
                 If futureTrend >= 0 Then
                     futureLowerLimit = Math.Abs(futureTrend) - Math.Abs(futureTrend) * Tollerance

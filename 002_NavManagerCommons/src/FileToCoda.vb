@@ -1,7 +1,7 @@
 Imports System.Globalization
-Imports ValrelioRoute
+Imports JakRoute
 Imports System.Xml.Linq
-Imports ValrelioStringFormats
+Imports JakStringFormats
 Public Class FileToCoda
 #Region "Definitions"
     Public Class ExportArguments

@@ -1,7 +1,7 @@
 Imports System.Globalization
-Imports ValrelioMathLib
-Imports ValrelioRoute
-Imports ValrelioStringFormats
+Imports JakMathLib
+Imports JakRoute
+Imports JakStringFormats
 Imports System.Xml.Linq
 
 Public Class FileToP190

@@ -1119,7 +1119,7 @@ Public Class FilesToDxf
         Dim FlagHeading As Double
 
         'Calculates start heading and KP label angular offset wrt flag heading
-        If Style.Side = FlagKpProperties.FlagSide.Right Then
+        If Style.Side = FlagKpProperties.Sides.Right Then
             ' Right adds a quarter turn to the route heading and any other side subtracts one, so
             ' the flag stands perpendicular to the route. Reverse flags arrive already turned half
             ' a turn, which puts them on the opposite side for the same Side setting.

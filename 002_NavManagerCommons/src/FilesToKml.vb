@@ -1,10 +1,10 @@
 Imports System.Globalization
 Imports System.Threading.Tasks
-Imports ValrelioDatum
-Imports ValrelioMathLib
-Imports ValrelioRoute
-Imports ValrelioStringFormats
-Imports ValrelioTerrain
+Imports JakDatum
+Imports JakMathLib
+Imports JakRoute
+Imports JakStringFormats
+Imports JakTerrain
 Imports System.Xml.Linq
 
 Public Class FilesToKml
@@ -261,7 +261,7 @@ Public Class FilesToKml
                 ' last one asks for a distance beyond the route length.
                 For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght) + 1)
                     Dim AuxPoint2D As New Point3D
-                    AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ProgressiveDistance).LLToPoint3D)
+                    AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ForwardGridKP).LLToPoint3D)
                     Dim AuxPointString = Angles.RadDeg(AuxPoint2D.X).ToString(CultureInfo.InvariantCulture) & ","
                     AuxPointString &= Angles.RadDeg(AuxPoint2D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     ' Every 1000th sample closes the current LineString inside the MultiGeometry.
@@ -295,7 +295,7 @@ Public Class FilesToKml
                 ' is inclusive. For Lenght 1234.5 and Interval 500, flags fall at 0, 500 and 1000,
                 ' labelled 0, 0.5 and 1 before formatting.
                 For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght)) Step ExportSettings.ExportStyle.ForwardGridFlagStyle.Interval
-                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ProgressiveDistance).LLToPoint3D)
+                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ForwardGridKP).LLToPoint3D)
                     PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     GridFlags.Add(New XElement("Placemark"))
@@ -327,9 +327,9 @@ Public Class FilesToKml
                 GridFlags.Add(New XElement("name", "Reverse Grid KPs"))
                 For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght)) Step ExportSettings.ExportStyle.ReverseGridFlagStyle.Interval
                     ' This uses the same indices and labels as the forward grid, but each position
-                    ' is looked up with DistanceType.RemainingDistance instead of
-                    ' ProgressiveDistance.
-                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.RemainingDistance).LLToPoint3D)
+                    ' is looked up with DistanceType.ReverseGridKP instead of
+                    ' ForwardGridKP.
+                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ReverseGridKP).LLToPoint3D)
                     PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     GridFlags.Add(New XElement("Placemark"))
@@ -354,7 +354,7 @@ Public Class FilesToKml
                 Dim EllipsoidFlags As XElement = New XElement("Folder")
                 EllipsoidFlags.Add(New XElement("name", "Forward Ellipsoid KPs"))
                 For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght)) Step ExportSettings.ExportStyle.ReverseGridFlagStyle.Interval
-                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ProgressiveDistance).LLToPoint3D)
+                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ForwardGridKP).LLToPoint3D)
                     PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     EllipsoidFlags.Add(New XElement("Placemark"))
@@ -379,7 +379,7 @@ Public Class FilesToKml
                 Dim RKP As XElement = New XElement("Folder")
                 RKP.Add(New XElement("name", "Reverse Ellipsoid KPs"))
                 For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght)) Step ExportSettings.ExportStyle.ReverseGridFlagStyle.Interval
-                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.RemainingDistance).LLToPoint3D)
+                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ReverseGridKP).LLToPoint3D)
                     PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     RKP.Add(New XElement("Placemark"))
@@ -410,8 +410,8 @@ Public Class FilesToKml
                 TrackLineFolder.Add(New XElement("name", "Track Line"))
                 TrackLineFolder.Add(New XElement("styleUrl", "#TrackLine"))
                 ' Line style emits one MultiGeometry of chunked LineStrings. Any other
-                ' TrackStyleType emits one point placemark per track point.
-                If ExportSettings.ExportStyle.TrackStyle.TrackStyle = TrackProperties.TrackStyleType.Line Then
+                ' PlotStyles value emits one point placemark per track point.
+                If ExportSettings.ExportStyle.TrackStyle.TrackStyle = TrackProperties.PlotStyles.Line Then
                     Dim TrackLine_Geometry = New XElement("MultiGeometry")
                     Dim TrackPointString As String = ""
                     For i As Integer = 0 To FromXml.Points.Count - 2

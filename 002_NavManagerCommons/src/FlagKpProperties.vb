@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports System.Windows.Media
 Imports System.Xml.Linq
-Imports ValrelioMathLib
+Imports JakMathLib
 
 
 ''' <summary>

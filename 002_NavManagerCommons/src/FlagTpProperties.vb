@@ -32,8 +32,8 @@ Public Class FlagTpProperties
     Private iInfoEformat As JakStringFormats.Formattings.DmsFormat = JakStringFormats.Formattings.DmsFormat.SMD
     Private iInfoEsign As JakStringFormats.Formattings.DmsSign = JakStringFormats.Formattings.DmsSign.AppendNWSE_PrependMinus
     Private iShapeType As MarkType = MarkType.Circle
-    Private iRteColor As Windows.Media.Color = Windows.Media.Colors.Black
-    Private iTPColor As Windows.Media.Color = Windows.Media.Colors.Black
+    Private iRteColor As System.Windows.Media.Color = System.Windows.Media.Colors.Black
+    Private iTPColor As System.Windows.Media.Color = System.Windows.Media.Colors.Black
 
     Public Property FontName() As String
         Get
@@ -178,8 +178,8 @@ Public Class FlagTpProperties
                 ' part count other than three, the colour keeps its current value without an
                 ' exception; a part that is not a number or is over 255 makes CByte throw, and
                 ' the colour falls back to black.
-                Try : rawText = .Element("PointColor").Value.Split("|"c) : If rawText.Count = 3 Then : iTPColor = Windows.Media.Color.FromArgb(255, CByte(rawText(0)), CByte(rawText(1)), CByte(rawText(2))) : End If : Catch ex As Exception : iTPColor = Windows.Media.Colors.Black : End Try
-                Try : rawText = .Element("RouteColor").Value.Split("|"c) : If rawText.Count = 3 Then : iRteColor = Windows.Media.Color.FromArgb(255, CByte(rawText(0)), CByte(rawText(1)), CByte(rawText(2))) : End If : Catch ex As Exception : iRteColor = Windows.Media.Colors.Black : End Try
+                Try : rawText = .Element("PointColor").Value.Split("|"c) : If rawText.Count = 3 Then : iTPColor = System.Windows.Media.Color.FromArgb(255, CByte(rawText(0)), CByte(rawText(1)), CByte(rawText(2))) : End If : Catch ex As Exception : iTPColor = System.Windows.Media.Colors.Black : End Try
+                Try : rawText = .Element("RouteColor").Value.Split("|"c) : If rawText.Count = 3 Then : iRteColor = System.Windows.Media.Color.FromArgb(255, CByte(rawText(0)), CByte(rawText(1)), CByte(rawText(2))) : End If : Catch ex As Exception : iRteColor = System.Windows.Media.Colors.Black : End Try
             End If
         End With
     End Sub

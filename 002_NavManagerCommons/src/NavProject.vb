@@ -1,4 +1,4 @@
-Imports ValrelioDatum
+Imports JakDatum
 
 ''' <summary>
 ''' Holds one survey project; every folder and file path below is built from ProjectPath and Name.

@@ -1,4 +1,4 @@
-Imports ValrelioStringFormats
+Imports JakStringFormats
 Imports System.Globalization
 Imports System.Windows.Data
 ''' <summary>

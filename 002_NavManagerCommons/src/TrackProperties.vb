@@ -1,6 +1,6 @@
 Imports System.Windows.Media
 Imports System.Xml.Linq
-Imports ValrelioMathLib
+Imports JakMathLib
 
 ''' <summary>
 ''' Each setting has a working default, and the XML constructor and ToXmlDocument round-trip the
