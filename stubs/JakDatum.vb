@@ -162,7 +162,7 @@ Namespace JakDatum
 
         Protected Function OriginRecords(centralMeridian As Double, falseEasting As Double, falseNorthing As Double) As List(Of String)
             Return New List(Of String) From {
-                Record("H2200 LONGITUDE OF CENTRAL MERIDIAN", Formattings.FormatDMS(centralMeridian, Formattings.DmsFormat.UpToHundredsOfASeconds, Formattings.DmsSign.NoSignLongEasting, 2, False)),
+                Record("H2200 CENTRAL MERIDIAN", Formattings.FormatDMS(centralMeridian, Formattings.DmsFormat.UpToHundredsOfASeconds, Formattings.DmsSign.NoSignLongEasting, 2, False)),
                 Record("H2302 GRID ORIGIN", Formattings.FormatNumber(falseEasting, 2).PadLeft(11, " "c) & "E" & Formattings.FormatNumber(falseNorthing, 2).PadLeft(11, " "c) & "N")}
         End Function
     End Class
