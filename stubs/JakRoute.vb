@@ -228,13 +228,19 @@ Namespace JakRoute
         Private Function EllipsoidDistance(segment As RouteSegment, distance As Double, Optional stopAt As Double = Double.PositiveInfinity) As Double
             Dim steps = Math.Max(1, CInt(Math.Ceiling(distance / EllipsoidStep)))
             Dim total As Double = 0
-            Dim previous = Projection.ToGeographic(segment.PointAt(0))
+            Dim previousGrid = segment.PointAt(0)
+            Dim previous = Projection.ToGeographic(previousGrid)
             For i = 1 To steps
-                Dim current = Projection.ToGeographic(segment.PointAt(distance * i / steps))
-                Dim stepLength = EllipsoidStepLength(previous, current)
+                Dim currentGrid = segment.PointAt(distance * i / steps)
+                Dim current = Projection.ToGeographic(currentGrid)
+                ' On an arc a step is longer than its chord, by the same ratio on the grid and on
+                ' the ellipsoid.
+                Dim chord = Math.Sqrt((currentGrid.X - previousGrid.X) ^ 2 + (currentGrid.Y - previousGrid.Y) ^ 2)
+                Dim stepLength = EllipsoidStepLength(previous, current) * If(chord > 0, distance / steps / chord, 1)
                 If total + stepLength >= stopAt Then Return distance * (i - 1 + (stopAt - total) / stepLength) / steps
                 total += stepLength
                 previous = current
+                previousGrid = currentGrid
             Next
             Return If(Double.IsPositiveInfinity(stopAt), total, distance)
         End Function
