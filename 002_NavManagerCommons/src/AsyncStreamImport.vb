@@ -60,6 +60,9 @@ Public Class AsyncStreamImport
     Private Function FieldsToTracks(FileToParse As Stream, Settings As ParseSettings) As List(Of TrackLine)
         Dim Result As New List(Of TrackLine)
         Using Reader As New StreamReader(FileToParse)
+            For i = 1 To Settings.HeaderLines
+                Reader.ReadLine()
+            Next
 
             ' This seed is non-empty only so the loop condition passes on the first pass. Reading
             ' stops at end of stream or once an empty line has been read.
@@ -363,7 +366,7 @@ Public Class AsyncStreamImport
                             CurrentPoint.Position.Z = Double.NaN
                         End If
 
-                        If Integer.TryParse(stringValz, intValue) Then
+                        If Integer.TryParse(PointString, intValue) Then
                             CurrentPoint.EventNumber = CInt(intValue)
                         Else
                             CurrentPoint.EventNumber = CurrentTrack.Points.Count

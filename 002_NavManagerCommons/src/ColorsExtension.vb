@@ -9,7 +9,7 @@ Public Module ColorsExtension
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToIntegerFromHex(argb_hex_string As String) As Integer
-        Return CInt("&H" & argb_hex_string)
+        Return Integer.Parse(argb_hex_string, Globalization.NumberStyles.HexNumber)
     End Function
 
 
@@ -37,6 +37,6 @@ Public Module ColorsExtension
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToArgb(c As Color) As Integer
-        Return c.A * &HFF0000 + c.R * &HFF00 + c.G * &HFF + c.B
+        Return (CInt(c.A) << 24) Or (CInt(c.R) << 16) Or (CInt(c.G) << 8) Or c.B
     End Function
 End Module

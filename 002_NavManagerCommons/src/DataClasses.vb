@@ -7,10 +7,11 @@ Public Class TrackLine
     Public Property Points As New List(Of TrackPoint)
     Public Property OriginalPoints As List(Of TrackPoint)
     ''' <summary>
-    ''' This constructor leaves OriginalPoints as Nothing, so ToXmlDocument and RevertToOriginal
-    ''' throw until it is set.
+    ''' OriginalPoints starts as the Points list itself, so the points added to a new track are its
+    ''' originals until the track is saved and loaded back.
     ''' </summary>
     Public Sub New()
+        OriginalPoints = Points
     End Sub
     ''' <summary>
     ''' Every point must have Time, EventNumber, MetricKP, DCC, Heading, FishLayback, FishOffset,

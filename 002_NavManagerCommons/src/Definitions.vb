@@ -284,8 +284,8 @@ Public Class P190VerticalDatums
             DepthLocation = "Echo Sounder"
         End Try
         Try
-            ' A missing element, or text that CInt cannot convert, leaves EchoSounder.
-            VerticalDatum = CInt(value.Element("VerticalDatum").Value)
+            ' A missing element, or text that names no datum, leaves EchoSounder.
+            VerticalDatum = [Enum].Parse(GetType(VerticalDatums), value.Element("VerticalDatum").Value)
         Catch ex As Exception
             VerticalDatum = P190VerticalDatums.VerticalDatums.EchoSounder
         End Try
@@ -371,7 +371,7 @@ Public Class P190Vessel
         xl = value.Elements("Offsets")
         If xl.Count > 0 Then
             For Each ell As XElement In xl
-                Offsets.Add(New P190Offset(ell))
+                Offsets.Add(New P190Offset(ell.Element("P190Offset")))
             Next
         End If
 

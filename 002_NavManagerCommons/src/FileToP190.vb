@@ -56,7 +56,7 @@ Public Class FileToP190
             ' Every record carries the same track-line name, never a per-point name.
             If bgwArgs.NumberOfCharsToSubtractFromNames > 0 Then
                 '12 characters ID, striped from record
-                hStr &= TrackFile.Name.Substring(bgwArgs.NumberOfCharsToSubtractFromNames - 1).PadRight(15, " "c)
+                hStr &= TrackFile.Name.Substring(bgwArgs.NumberOfCharsToSubtractFromNames).PadRight(15, " "c)
             Else
                 '12 characters ID
                 hStr &= TrackFile.Name.PadRight(15, " "c)

@@ -19,6 +19,9 @@ Public Class FilesToCsv
         Dim Result As String = ""
         Dim Separator As String = bgwArgs.FieldSeparator
         Dim EndChar As String = vbCrLf
+        If bgwArgs.AddHeaderLine Then
+            Result = String.Join(bgwArgs.FieldSeparator, bgwArgs.Fields.Select(Function(f) f.Value.ToString)) & vbCrLf
+        End If
         For Each doc As XDocument In bgwArgs.TrackFiles
             Dim CurrentTrack As New TrackLine(doc)
 

@@ -414,8 +414,8 @@ Public Class FilesToKml
                 If ExportSettings.ExportStyle.TrackStyle.TrackStyle = TrackProperties.PlotStyles.Line Then
                     Dim TrackLine_Geometry = New XElement("MultiGeometry")
                     Dim TrackPointString As String = ""
-                    For i As Integer = 0 To FromXml.Points.Count - 2
-                        AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(FromXml.Points(i).Position)
+                    For i As Integer = 0 To FromXml.Points.Count - 1
+                        AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(ExportSettings.CRS.ToGeographic(FromXml.Points(i).Position))
                         Dim AuxPointString = Angles.RadDeg(AuxPoint2D.X).ToString(CultureInfo.InvariantCulture) & ","
                         AuxPointString &= Angles.RadDeg(AuxPoint2D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                         ' This uses the same chunking as the route line: every 1000th point closes
@@ -429,12 +429,16 @@ Public Class FilesToKml
                         End If
                     Next
                     TrackLine_Geometry.Add(New XElement("LineString", New XElement("coordinates", TrackPointString)))
-                    TrackLineFolder.Add(TrackLine_Geometry)
+                    Dim TrackLine_Placemark = New XElement("Placemark")
+                    TrackLine_Placemark.Add(New XElement("name", FromXml.Name))
+                    TrackLine_Placemark.Add(New XElement("styleUrl", "#TrackLine"))
+                    TrackLine_Placemark.Add(TrackLine_Geometry)
+                    TrackLineFolder.Add(TrackLine_Placemark)
                 Else
                     ' In point mode, each placemark is named by its EventNumber formatted with no
                     ' decimals.
                     For Each TrackLinePoint As TrackPoint In FromXml.Points
-                        AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(TrackLinePoint.Position)
+                        AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(ExportSettings.CRS.ToGeographic(TrackLinePoint.Position))
                         Dim PointString = Angles.RadDeg(AuxPoint2D.X).ToString(CultureInfo.InvariantCulture) & ","
                         PointString &= Angles.RadDeg(AuxPoint2D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                         TrackLineFolder.Add(New XElement("Placemark"))
@@ -444,8 +448,8 @@ Public Class FilesToKml
                         TrackLineFolder.Descendants("Placemark").Last.Add(New XElement("styleUrl", "#TrackLine"))
                         TrackLineFolder.Descendants("Placemark").Last.Add(New XElement("Point", New XElement("coordinates", PointString)))
                     Next
-                    TrackFolder.Add(TrackLineFolder)
                 End If
+                TrackFolder.Add(TrackLineFolder)
 
 
             End If
@@ -458,7 +462,7 @@ Public Class FilesToKml
                 ' LabelStep is the loop Step, so zero never ends the loop. Points(i) here and
                 ' Points.Last below both need the track to hold at least one point.
                 For i As Integer = 0 To FromXml.Points.Count - 1 Step ExportSettings.ExportStyle.TrackStyle.LabelStep
-                    AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(FromXml.Points(i).Position)
+                    AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(ExportSettings.CRS.ToGeographic(FromXml.Points(i).Position))
                     Dim PointString = Angles.RadDeg(AuxPoint2D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(AuxPoint2D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     Dim AuxLabel As String
@@ -490,7 +494,7 @@ Public Class FilesToKml
                 ' The last point is always labelled after the loop, so it gets two labels when
                 ' Count - 1 is a multiple of LabelStep. With 101 points and LabelStep 10, the loop
                 ' has already labelled index 100.
-                AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(FromXml.Points.Last.Position)
+                AuxPoint2D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(ExportSettings.CRS.ToGeographic(FromXml.Points.Last.Position))
                 Dim LabelString = Angles.RadDeg(AuxPoint2D.X).ToString(CultureInfo.InvariantCulture) & ","
                 LabelString &= Angles.RadDeg(AuxPoint2D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                 Dim AuxLabels As String
@@ -525,7 +529,7 @@ Public Class FilesToKml
                 TrackIconsFolder.Add(New XElement("styleUrl", "#TrackSimbol"))
                 ' SimbolStep is the loop Step, so zero never ends the loop.
                 For i As Integer = 0 To FromXml.Points.Count - 1 Step ExportSettings.ExportStyle.TrackStyle.SimbolStep
-                    TrackSmbol3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(FromXml.Points(i).Position)
+                    TrackSmbol3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(ExportSettings.CRS.ToGeographic(FromXml.Points(i).Position))
                     Dim IconString = Angles.RadDeg(TrackSmbol3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     IconString &= Angles.RadDeg(TrackSmbol3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     Dim SimbolText As String
@@ -554,7 +558,7 @@ Public Class FilesToKml
                 Next
                 ' As with labels, the last point always gets a symbol here, and it is doubled when
                 ' Count - 1 is a multiple of SimbolStep.
-                TrackSmbol3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(FromXml.Points.Last.Position)
+                TrackSmbol3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(ExportSettings.CRS.ToGeographic(FromXml.Points.Last.Position))
                 Dim IconString3 = Angles.RadDeg(TrackSmbol3D.X).ToString(CultureInfo.InvariantCulture) & ","
                 IconString3 &= Angles.RadDeg(TrackSmbol3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                 Dim SimbolText3 As String

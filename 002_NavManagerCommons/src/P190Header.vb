@@ -439,7 +439,7 @@ Public Class P190Header
             Try
                 ' This assigns the field directly, so the -12 to 12 check in the setter is not
                 ' applied.
-                ClkOffset = CInt(value.Element("ClockTimeOffset").Element("Value").Value)
+                ClkOffset = Single.Parse(value.Element("ClockTimeOffset").Element("Value").Value, InvCult)
                 IsClockTimeOffsetEnabled = CBool(value.Element("ClockTimeOffset").Element("Enabled").Value)
             Catch ex As Exception
                 ClkOffset = 0

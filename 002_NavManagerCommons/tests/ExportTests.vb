@@ -3,7 +3,7 @@ Public Class ExportTests
     <Fact>
     Public Async Function CsvWritesTheChosenFieldsWithTheirFormatsAndSeparator() As Task
         Dim args As New FilesToCsv.ExportArguments With {
-            .TrackFiles = New List(Of XDocument) From {XDocument.Load(DataPath("track.xml"))}, .FieldSeparator = ";"c,
+            .TrackFiles = New List(Of XDocument) From {XDocument.Load(DataPath("track.xml"))}, .FieldSeparator = ";"c, .AddHeaderLine = True,
             .Fields = New List(Of FilesToCsv.FormattedField) From {
                 New FilesToCsv.FormattedField With {.Value = FilesToCsv.AvailableValues.Time, .FormatString = "yyyy-MM-dd HH:mm:ss.fff"},
                 New FilesToCsv.FormattedField With {.Value = FilesToCsv.AvailableValues.PositionX, .FormatString = "0.0"},
@@ -13,7 +13,8 @@ Public Class ExportTests
 
         Dim text = Await New FilesToCsv().GetCsvDocumentsAsync(args)
 
-        Assert.Equal("2026-03-01 10:00:00.000;500000.0;1.500;-2.50;L-1" & vbCrLf &
+        Assert.Equal("Time;PositionX;MetricKP;DCC;TrackName" & vbCrLf &
+                     "2026-03-01 10:00:00.000;500000.0;1.500;-2.50;L-1" & vbCrLf &
                      "2026-03-01 10:00:01.500;500010.0;1.510;NaN;L-1" & vbCrLf, text)
     End Function
 

@@ -4,7 +4,7 @@ Public Class ImportTests
 
     <Fact>
     Public Async Function DelimitedLogGivesOneTrackPerNameWithItsColumns() As Task
-        Dim settings As New ParseSettings With {.FieldName = 1, .FieldX = 2, .FieldY = 3, .FieldZ = 4, .InvertZ = True,
+        Dim settings As New ParseSettings With {.HeaderLines = 1, .FieldName = 1, .FieldX = 2, .FieldY = 3, .FieldZ = 4, .InvertZ = True,
             .FieldEvent = 5, .EventFormat = ParseSettings.EventFormatings.GeotraceLog,
             .FieldTime1 = 6, .TimeFormat = "yyyy-MM-dd HH:mm:ss", .FieldKP = 7, .IsKpMetric = False}
 
@@ -22,6 +22,22 @@ Public Class ImportTests
         Assert.Equal(0.0, broken.Position.Y)
         Assert.True(Double.IsNaN(broken.MetricKP))
         Assert.Equal(2, tracks(1).Points.Count)
+    End Function
+
+    <Fact>
+    Public Async Function P190FileGivesTracksNamedByPrefixAndLineFromItsDataRecords() As Task
+        Dim tracks = Await New AsyncStreamImport().GetTrackDocumentAsync(File.OpenRead(DataPath("survey.p190")), 2026)
+
+        Assert.Equal({"Site-AL1", "Site-AL2"}, tracks.Select(Function(t) t.Name))
+        Assert.Equal({101, 102}, tracks(0).Points.Select(Function(p) p.EventNumber))
+        Dim second = tracks(0).Points(1)
+        Assert.Equal(500010.0, second.Position.X)
+        Assert.Equal(5761038.2, second.Position.Y)
+        Assert.Equal(-26.0, second.Position.Z)
+        Assert.Equal(New Date(2026, 3, 1, 10, 0, 1), second.Time)
+        Dim other = tracks(1).Points.Single()
+        Assert.Equal(201, other.EventNumber)
+        Assert.True(Double.IsNaN(other.Position.Z))
     End Function
 
     <Theory>

@@ -43,7 +43,6 @@ Public Class P190Tests
         For i = 0 To positions.Length - 1
             track.Points.Add(New TrackPoint With {.Position = positions(i), .EventNumber = 100 + i, .Time = New Date(2026, 3, 1, 10, 0, i)})
         Next
-        track.OriginalPoints = track.Points
         Return track.ToXmlDocument()
     End Function
 
@@ -70,21 +69,46 @@ Public Class P190Tests
         Next
 
         args.HeaderInfo.IsGeodeticDatumSurveyEnabled = False
+        args.NumberOfCharsToSubtractFromNames = 2
         Dim plain = Await New FileToP190().GetP190DocumentAsync(args)
 
-        Assert.Equal(New String(" "c, 21), plain.Split(vbCrLf).First(Function(l) l.StartsWith("S")).Substring(25, 21))
+        Dim record = plain.Split(vbCrLf).First(Function(l) l.StartsWith("S"))
+        Assert.Equal("S1" & Space(14), record.Substring(0, 16))
+        Assert.Equal(New String(" "c, 21), record.Substring(25, 21))
     End Function
 
     <Fact>
-    Public Sub HeaderSettingsKeepTheirDatumsThroughXml()
-        Dim header As New P190Header With {.IsGeodeticDatumSurveyEnabled = True, .IsGeodeticDatumPostEnabled = True,
+    Public Sub HeaderSettingsGoToXmlAndBackUnchanged()
+        Dim header As New P190Header With {.SurveyArea = "North Sea", .SurveyDetails = "Route survey", .TapeVersion = "1",
+            .LinePrefix = "Site.A", .ClientDetails = "Client", .GeophisicalContractorDetails = "Geo", .PositioningContractorDetails = "Pos",
+            .PositioningProcessingDetails = "Proc", .PositioningSystemDetails = "GNSS", .ClockTimeOffset = 5.5F,
+            .Annotations = "Depths are reduced to mean sea level",
             .GeodeticDatumSurvey = New ProjTransverseMercatorUniversal(New Ellipsoid, "U.T.M. Zone 32 Hemisphere South", "UTM32S", 32, False),
             .GeodeticDatumPost = New ProjMercatorPseudo(New Ellipsoid, "Pseudo Mercator", "PSM", 15, 100, 200)}
+        For Each flag In GetType(P190Header).GetProperties().Where(Function(p) p.Name.StartsWith("Is") AndAlso p.Name.EndsWith("Enabled"))
+            flag.SetValue(header, True)
+        Next
+        header.CoordinateLocation.SelectedIdentity = P190PointIdentity.PointID.TailbuoyPosition
+        header.VerticalDatum.VerticalDatum = P190VerticalDatums.VerticalDatums.MeanSeaLevel
+        For v = 1 To 2
+            Dim vessel As New P190Vessel With {.Name = "Vessel " & v}
+            vessel.Sources.Add("Gun " & v)
+            vessel.Streamers.Add("Streamer " & v)
+            vessel.Others.Add("Buoy " & v)
+            vessel.Offsets.Add(New P190Offset With {.Name = "GNSS " & v, .X = 1.25 * v, .Y = -3.5})
+            vessel.Offsets.Add(New P190Offset With {.Name = "Gun " & v, .X = 0, .Y = -40, .IsPolar = True})
+            header.VesselDefinitions.Add(vessel)
+        Next
+        Dim xml = header.ToXml().ToString()
 
-        Dim loaded As New P190Header(XElement.Parse(header.ToXml().ToString()))
+        Dim loaded As New P190Header(XElement.Parse(xml))
 
+        Assert.Equal(xml, loaded.ToXml().ToString())
         Assert.Equal(header.GetHeaderStrings(), loaded.GetHeaderStrings())
-        Assert.Equal("UTM32S", loaded.GeodeticDatumSurvey.ShortName)
+        Assert.Equal(5.5F, loaded.ClockTimeOffset)
+        Assert.Equal(P190VerticalDatums.VerticalDatums.MeanSeaLevel, loaded.VerticalDatum.VerticalDatum)
+        Assert.Equal("Gun 2", loaded.VesselDefinitions(1).Offsets(1).Name)
+        Assert.Equal(2.5, loaded.VesselDefinitions(1).Offsets(0).X)
         Assert.IsType(Of ProjMercatorPseudo)(loaded.GeodeticDatumPost)
         Dim grid As New Point3D(123456.7, 7654321.2, 0)
         Assert.Equal(header.GeodeticDatumPost.ToGeographic(grid).Y, loaded.GeodeticDatumPost.ToGeographic(grid).Y, 12)

@@ -11,25 +11,22 @@ Public Class TrackEditTests
     End Function
 
     <Fact>
-    Public Sub TrackSavedAndLoadedBackKeepsItsPointsAndRevertsToTheOriginals()
-        Dim track As New TrackLine(XDocument.Load(DataPath("track.xml")))
-        track.Points.RemoveAt(1)
-        track.Points(0).Position = New Point3D(1, 2, 3)
+    Public Async Function ImportedTrackSavedEditedAndLoadedBackRevertsToItsOriginals() As Task
+        Dim settings As New ParseSettings With {.HeaderLines = 1, .FieldName = 1, .FieldX = 2, .FieldY = 3, .FieldZ = 4, .FieldTime1 = 6, .TimeFormat = "yyyy-MM-dd HH:mm:ss"}
+        Dim imported = (Await New AsyncStreamImport().GetTrackDocumentAsync(File.OpenRead(DataPath("log.csv")), settings))(0)
+        Dim saved As New TrackLine(XDocument.Parse(imported.ToXmlDocument().ToString()))
+        saved.Points.RemoveAt(1)
+        saved.Points(0).Position = New Point3D(1, 2, 3)
 
-        Dim reloaded As New TrackLine(XDocument.Parse(track.ToXmlDocument().ToString()))
+        Dim reloaded As New TrackLine(XDocument.Parse(saved.ToXmlDocument().ToString()))
 
         Assert.Equal("L-1", reloaded.Name)
-        Assert.Single(reloaded.Points)
-        Assert.Equal(3.0, reloaded.Points(0).Position.Z)
-        Assert.Equal(New Date(2026, 3, 1, 10, 0, 1, 500), reloaded.OriginalPoints(1).Time)
-        Assert.Equal(3.25, reloaded.Points(0).FishHeight)
-        Assert.True(Double.IsNaN(reloaded.OriginalPoints(1).Position.Z))
+        Assert.Equal(3.0, reloaded.Points.Single().Position.Z)
+        Assert.Equal(New Date(2026, 3, 1, 10, 0, 1), reloaded.OriginalPoints(1).Time)
+        Assert.Equal(500000.0, reloaded.OriginalPoints(0).Position.X)
         Assert.True(reloaded.RevertToOriginal())
-        Assert.Equal(2, reloaded.Points.Count)
-        ' Without an OriginalPoints element both lists hold the same points, so the edited
-        ' position is what the original list holds too.
-        Assert.Equal(1.0, reloaded.Points(0).Position.X)
-    End Sub
+        Assert.Equal({500000.0, 500010.0}, reloaded.Points.Select(Function(p) p.Position.X))
+    End Function
 
     <Fact>
     Public Async Function DespikeReplacesASpikeInPositionElevationAndHeadingAndKeepsCleanValues() As Task
