@@ -22,6 +22,7 @@ Namespace JakDatum
         Public ReadOnly Property ShortName As String = "WGS84"
         Private ReadOnly Params As List(Of ParamNameValue)
         Private ReadOnly Source As Ellipsoid
+        Private Shared ReadOnly Wgs84 As New Ellipsoid
 
         Friend Sub New(params As List(Of ParamNameValue), source As Ellipsoid)
             Me.Params = params
@@ -48,7 +49,7 @@ Namespace JakDatum
                 y = v(1) + s * (rz * xyz(0) + xyz(1) - rx * xyz(2))
                 z = v(2) + s * (-ry * xyz(0) + rx * xyz(1) + xyz(2))
             End If
-            Return New Ellipsoid().ToGeographic(x, y, z)
+            Return Wgs84.ToGeographic(x, y, z)
         End Function
 
     End Class
