@@ -65,7 +65,7 @@ Public Class AsyncStreamImport
             Next
 
             ' This seed is non-empty only so the loop condition passes on the first pass. Reading
-            ' stops at end of stream or once an empty line has been read.
+            ' stops at end of stream or at the first empty line, which is not parsed.
             Dim currentLine As String = "0,1,2,3,4,5,6"
             Dim fields As String()
             Dim NewFilename As String
@@ -76,6 +76,7 @@ Public Class AsyncStreamImport
             Dim date1 As DateTime
             While currentLine <> "" And Not Reader.EndOfStream
                 currentLine = Reader.ReadLine
+                If currentLine = "" Then Exit While
                 fields = currentLine.Split(Settings.FieldDelimiter)
 
                 If fields.Count > 0 Then
@@ -305,6 +306,7 @@ Public Class AsyncStreamImport
             Dim date1 As DateTime
             While currentLine <> "" And Not Reader.EndOfStream
                 currentLine = Reader.ReadLine
+                If currentLine = "" Then Exit While
                 CurrentPoint = New TrackPoint
                 If currentLine.Substring(0, 1).ToUpper = "H" Then
                     LineType = currentLine.Substring(0, 5).ToUpper
