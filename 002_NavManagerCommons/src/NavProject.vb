@@ -75,7 +75,6 @@ Public Class NavProject
             Dim TempProjection As Projections = Projections.FromXml(gumlEle.Element("Projection"))
             ProjectCRS = TempProjection
         Catch ex As Exception
-            ProjectCRS.ToXml()
         End Try
     End Sub
     Public Sub New(ByVal ProjectFile As XDocument, BaseFolder As String)
@@ -91,7 +90,6 @@ Public Class NavProject
             Dim TempProjection As Projections = Projections.FromXml(gumlEle.Element("Projection"))
             ProjectCRS = TempProjection
         Catch ex As Exception
-            ProjectCRS.ToXml()
         End Try
 
         ' ProjectPath is set last, after parsing, and makes the folder properties resolve under

@@ -139,6 +139,12 @@ Public Class P190Tests
         Assert.Equal(Utm31N.ToGeographic(New Point3D(600000, 5800000, 0)).Y, loaded.ProjectCRS.ToGeographic(New Point3D(600000, 5800000, 0)).Y, 12)
         Assert.Equal("/survey\Alpha\Tracks", loaded.TrackFolder)
         Assert.Equal("/survey\Alpha\P190Header.cfg", loaded.P190HeaderFile)
+
+        Dim unreadable = project.ToXmlDocument()
+        unreadable.Root.Element("Projection").SetAttributeValue("Type", "Unknown")
+        Dim withoutCrs As New NavProject(unreadable)
+        Assert.Equal("Alpha", withoutCrs.Name)
+        Assert.Null(withoutCrs.ProjectCRS)
     End Sub
 
 End Class
