@@ -129,11 +129,12 @@ Public Class FilesToKml
         Dim TrackLineLineStyle = New XElement("LineStyle")
         TrackLineLineStyle.Add(New XElement("color", kmlTrackLineColor))
         TrackLineLineStyle.Add(New XElement("width", "1"))
-        TrackLineStyle.Add(TrackLineLineStyle)
         Dim TrackLineIconStyle = New XElement("IconStyle")
         TrackLineIconStyle.Add(New XElement("scale", "0.8"))
         TrackLineIconStyle.Add(New XElement("color", kmlTrackLineColor))
         TrackLineIconStyle.Add(New XElement("Icon", New XElement("href", "http://maps.google.com/mapfiles/kml/shapes/placemark_circle.png")))
+        TrackLineStyle.Add(TrackLineIconStyle)
+        TrackLineStyle.Add(TrackLineLineStyle)
         Dim TrackLabelStyle = New XElement("Style")
         TrackLabelStyle.SetAttributeValue("id", "TrackLabel")
         Dim TrackLabelLineStyle = New XElement("LineStyle")
@@ -337,7 +338,7 @@ Public Class FilesToKml
                     GridFlags.Descendants("Placemark").Last.Add(New XElement("styleUrl", "#GRKP"))
                     GridFlags.Descendants("Placemark").Last.Add(New XElement("Point", New XElement("coordinates", PointString)))
                 Next
-                GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.ComputedSegments.Last.EndPoint.LLToPoint3D)
+                GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.ComputedSegments.First.StartPoint.LLToPoint3D)
                 PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                 PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                 GridFlags.Add(New XElement("Placemark"))
@@ -353,8 +354,8 @@ Public Class FilesToKml
                 Dim GridPoint3D As New Point3D
                 Dim EllipsoidFlags As XElement = New XElement("Folder")
                 EllipsoidFlags.Add(New XElement("name", "Forward Ellipsoid KPs"))
-                For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght)) Step ExportSettings.ExportStyle.ReverseGridFlagStyle.Interval
-                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ForwardGridKP).LLToPoint3D)
+                For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.ComputedSegments.Last.EndPoint.ForwardEllipsoidKP)) Step ExportSettings.ExportStyle.ForwardEllipsoidFlagStyle.Interval
+                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ForwardEllipsoidKP).LLToPoint3D)
                     PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     EllipsoidFlags.Add(New XElement("Placemark"))
@@ -366,7 +367,7 @@ Public Class FilesToKml
                 PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                 PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                 EllipsoidFlags.Add(New XElement("Placemark"))
-                EllipsoidFlags.Descendants("Placemark").Last.Add(New XElement("name", "KP " & Formattings.FormatNumber(RouteFromXml.Lenght / 1000, 3)))
+                EllipsoidFlags.Descendants("Placemark").Last.Add(New XElement("name", "KP " & Formattings.FormatNumber(RouteFromXml.ComputedSegments.Last.EndPoint.ForwardEllipsoidKP / 1000, 3)))
                 EllipsoidFlags.Descendants("Placemark").Last.Add(New XElement("styleUrl", "#EFKP"))
                 EllipsoidFlags.Descendants("Placemark").Last.Add(New XElement("Point", New XElement("coordinates", PointString)))
                 Document.Add(EllipsoidFlags)
@@ -378,8 +379,8 @@ Public Class FilesToKml
                 Dim GridPoint3D As New Point3D
                 Dim RKP As XElement = New XElement("Folder")
                 RKP.Add(New XElement("name", "Reverse Ellipsoid KPs"))
-                For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.Lenght)) Step ExportSettings.ExportStyle.ReverseGridFlagStyle.Interval
-                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ReverseGridKP).LLToPoint3D)
+                For i As Integer = 0 To CInt(Math.Floor(RouteFromXml.ComputedSegments.Last.EndPoint.ForwardEllipsoidKP)) Step ExportSettings.ExportStyle.ReverseEllipsoidFlagStyle.Interval
+                    GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.GetRoutePointFromProgressiveDistance(i, Route.DistanceType.ReverseEllipsoidKP).LLToPoint3D)
                     PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                     PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     RKP.Add(New XElement("Placemark"))
@@ -387,11 +388,11 @@ Public Class FilesToKml
                     RKP.Descendants("Placemark").Last.Add(New XElement("styleUrl", "#ERKP"))
                     RKP.Descendants("Placemark").Last.Add(New XElement("Point", New XElement("coordinates", PointString)))
                 Next
-                GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.ComputedSegments.Last.EndPoint.LLToPoint3D)
+                GridPoint3D = ExportSettings.CRS.BaseEllipsoid.ToWgs84.ToWGS84(RouteFromXml.ComputedSegments.First.StartPoint.LLToPoint3D)
                 PointString = Angles.RadDeg(GridPoint3D.X).ToString(CultureInfo.InvariantCulture) & ","
                 PointString &= Angles.RadDeg(GridPoint3D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                 RKP.Add(New XElement("Placemark"))
-                RKP.Descendants("Placemark").Last.Add(New XElement("name", "KP " & Formattings.FormatNumber(RouteFromXml.Lenght / 1000, 3)))
+                RKP.Descendants("Placemark").Last.Add(New XElement("name", "KP " & Formattings.FormatNumber(RouteFromXml.ComputedSegments.Last.EndPoint.ForwardEllipsoidKP / 1000, 3)))
                 RKP.Descendants("Placemark").Last.Add(New XElement("styleUrl", "#ERKP"))
                 RKP.Descendants("Placemark").Last.Add(New XElement("Point", New XElement("coordinates", PointString)))
                 Document.Add(RKP)
