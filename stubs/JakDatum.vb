@@ -35,9 +35,13 @@ Namespace JakDatum
 
         ''' <summary>
         ''' Geographic on the source ellipsoid to geographic on WGS84, through geocentric X, Y, Z
-        ''' and the Helmert shift.
+        ''' and the Helmert shift. A NaN height (no depth) is shifted as 0 and handed back as it was.
         ''' </summary>
         Public Function ToWGS84(geographic As Point3D) As Point3D
+            If Double.IsNaN(geographic.Z) Then
+                Dim shifted = ToWGS84(New Point3D(geographic.X, geographic.Y, 0))
+                Return New Point3D(shifted.X, shifted.Y, geographic.Z)
+            End If
             Dim xyz = Source.ToGeocentric(geographic)
             Dim v = Params.Select(Function(p) p.Value).ToArray()
             Dim x = xyz(0) + v(0), y = xyz(1) + v(1), z = xyz(2) + v(2)
