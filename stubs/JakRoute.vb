@@ -100,8 +100,10 @@ Namespace JakRoute
             Completed
         End Enum
 
-        ' The longest step summed when measuring along the ellipsoid, in metres.
+        ' The longest step summed when measuring along the ellipsoid, in metres, on a segment of
+        ' up to EllipsoidStepCount such steps; a longer segment is measured in that many steps.
         Private Const EllipsoidStep As Double = 10
+        Private Const EllipsoidStepCount As Integer = 100
 
         Public Property Name As String
         Public ReadOnly Property ComputedSegments As New List(Of RouteSegment)
@@ -223,10 +225,11 @@ Namespace JakRoute
 
         ''' <summary>
         ''' The ellipsoid distance from the segment's start to the point Distance along it, summed
-        ''' over steps of at most EllipsoidStep metres.
+        ''' over steps of at most EllipsoidStep metres, or of the segment's length over
+        ''' EllipsoidStepCount on a longer segment, so that a lookup sums at most that many steps.
         ''' </summary>
         Private Function EllipsoidDistance(segment As RouteSegment, distance As Double, Optional stopAt As Double = Double.PositiveInfinity) As Double
-            Dim steps = Math.Max(1, CInt(Math.Ceiling(distance / EllipsoidStep)))
+            Dim steps = Math.Max(1, CInt(Math.Ceiling(distance / Math.Max(EllipsoidStep, segment.Length / EllipsoidStepCount))))
             Dim total As Double = 0
             Dim previousGrid = segment.PointAt(0)
             Dim previous = Projection.ToGeographic(previousGrid)
