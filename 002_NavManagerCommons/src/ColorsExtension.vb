@@ -25,6 +25,17 @@ Public Module ColorsExtension
 
 
     ''' <summary>
+    ''' Digits come out in KML's aabbggrr order, e.g. Colors.Red gives FF0000FF.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToKmlHexString(c As Color) As String
+        Return String.Format(
+                             "{0:X2}{1:X2}{2:X2}{3:X2}",
+                             c.A, c.B, c.G, c.R)
+    End Function
+
+
+    ''' <summary>
     ''' X8 pads to eight digits, and negative values print as two's complement, e.g. -1 gives
     ''' FFFFFFFF.
     ''' </summary>

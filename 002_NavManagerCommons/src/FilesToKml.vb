@@ -39,15 +39,15 @@ Public Class FilesToKml
 
         ' Every color is read up front whether or not its feature is enabled, so ExportStyle and
         ' each of its nested styles must be set.
-        Dim kmlPointColor As String = ExportSettings.ExportStyle.RoutePointsStyle.PointColor.ToHexString
-        Dim kmlLineColor As String = ExportSettings.ExportStyle.RoutePointsStyle.RouteColor.ToHexString
-        Dim kmlForwardGridColor As String = ExportSettings.ExportStyle.ForwardGridFlagStyle.FlagColor.ToHexString
-        Dim kmlReverseGridColor As String = ExportSettings.ExportStyle.ReverseGridFlagStyle.FlagColor.ToHexString
-        Dim kmlForwardEllipsoidColor As String = ExportSettings.ExportStyle.ForwardEllipsoidFlagStyle.FlagColor.ToHexString
-        Dim kmlReverseEllipsoidColor As String = ExportSettings.ExportStyle.ReverseEllipsoidFlagStyle.FlagColor.ToHexString
-        Dim kmlTrackLineColor As String = ExportSettings.ExportStyle.TrackStyle.TrackColor.ToHexString
-        Dim kmlTrackLabelColor As String = ExportSettings.ExportStyle.TrackStyle.LabelColor.ToHexString
-        Dim kmlTrackSimbolColor As String = ExportSettings.ExportStyle.TrackStyle.SimbolColor.ToHexString
+        Dim kmlPointColor As String = ExportSettings.ExportStyle.RoutePointsStyle.PointColor.ToKmlHexString
+        Dim kmlLineColor As String = ExportSettings.ExportStyle.RoutePointsStyle.RouteColor.ToKmlHexString
+        Dim kmlForwardGridColor As String = ExportSettings.ExportStyle.ForwardGridFlagStyle.FlagColor.ToKmlHexString
+        Dim kmlReverseGridColor As String = ExportSettings.ExportStyle.ReverseGridFlagStyle.FlagColor.ToKmlHexString
+        Dim kmlForwardEllipsoidColor As String = ExportSettings.ExportStyle.ForwardEllipsoidFlagStyle.FlagColor.ToKmlHexString
+        Dim kmlReverseEllipsoidColor As String = ExportSettings.ExportStyle.ReverseEllipsoidFlagStyle.FlagColor.ToKmlHexString
+        Dim kmlTrackLineColor As String = ExportSettings.ExportStyle.TrackStyle.TrackColor.ToKmlHexString
+        Dim kmlTrackLabelColor As String = ExportSettings.ExportStyle.TrackStyle.LabelColor.ToKmlHexString
+        Dim kmlTrackSimbolColor As String = ExportSettings.ExportStyle.TrackStyle.SimbolColor.ToKmlHexString
 
         Dim KmlDoc As New XDocument
         Dim kmlRoot = New XElement("kml")
