@@ -349,7 +349,7 @@ Public Class FilesToKml
             End If
 
             ' Forward Ellipsoid
-            If ExportSettings.ExportStyle.IsForwardEllipsoidFlagEnabled Then
+            If ExportSettings.ExportStyle.IsForwardEllipsoidFlagEnabled AndAlso RouteFromXml.IsRouteLoaded = Route.LoadingStatus.Completed Then
                 Dim PointString As String = ""
                 Dim GridPoint3D As New Point3D
                 Dim EllipsoidFlags As XElement = New XElement("Folder")
@@ -374,7 +374,7 @@ Public Class FilesToKml
             End If
 
             ' Reverse Ellipsoid
-            If ExportSettings.ExportStyle.IsReverseEllipsoidFlagEnabled Then
+            If ExportSettings.ExportStyle.IsReverseEllipsoidFlagEnabled AndAlso RouteFromXml.IsRouteLoaded = Route.LoadingStatus.Completed Then
                 Dim PointString As String = ""
                 Dim GridPoint3D As New Point3D
                 Dim RKP As XElement = New XElement("Folder")
