@@ -39,18 +39,24 @@ Public Class ucValueFielditem
     End Property
     Public Property FormatString As String
         Get
+            ' The box holds what the user typed, so it is read back once it exists.
+            If txtFormat IsNot Nothing Then Return txtFormat.Text
             Return _FormatString
         End Get
         Set(value As String)
             _FormatString = value
+            If txtFormat IsNot Nothing Then txtFormat.Text = value
         End Set
     End Property
     Public Property IsMetric As Boolean
         Get
+            ' Likewise the switch holds the unit the user chose.
+            If tgbUnit IsNot Nothing Then Return tgbUnit.IsOn
             Return _IsMetric
         End Get
         Set(value As Boolean)
             _IsMetric = value
+            If tgbUnit IsNot Nothing Then tgbUnit.IsOn = value
         End Set
     End Property
     Public Property IsToggleVisible As Visibility
