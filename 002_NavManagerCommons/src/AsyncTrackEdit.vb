@@ -249,9 +249,9 @@ Public Class AsyncTrackEdit
         Dim tempData() As Double
 
         ' Shrinks Range so the full window fits the list, e.g. 10 values with Range 5 gives Range
-        ' 3.
+        ' 3, and one or two values give Range 0.
         If Range * 2 > Values.Count - 1 Then
-            Range = CInt(Math.Floor((Values.Count - 1) / 2)) - 1
+            Range = Math.Max(CInt(Math.Floor((Values.Count - 1) / 2)) - 1, 0)
         End If
 
         For i As Integer = 0 To Values.Count - 1
@@ -342,10 +342,11 @@ Public Class AsyncTrackEdit
                     futureUpperLimit = -(Math.Abs(futureTrend) - Math.Abs(futureTrend) * Tollerance)
                 End If
 
-                If OriginalData(posValue) > futureData(0) + futureLowerLimit And OriginalData(posValue) < futureData(0) + futureUpperLimit Then
+                ' The point is checked against the next one stepped back by the trend.
+                If OriginalData(posValue) > futureData(1) - futureUpperLimit And OriginalData(posValue) < futureData(1) - futureLowerLimit Then
                     computedValues(posValue) = OriginalData(posValue)
                 Else
-                    computedValues(posValue) = futureData(0) + futureTrend
+                    computedValues(posValue) = futureData(1) - futureTrend
                 End If
 
 
@@ -364,10 +365,11 @@ Public Class AsyncTrackEdit
                     pastUpperLimit = -(Math.Abs(pastTrend) - Math.Abs(pastTrend) * Tollerance)
                 End If
 
-                If OriginalData(posValue) > pastData(Range - 1) + pastLowerLimit And OriginalData(posValue) < pastData(Range - 1) + pastUpperLimit Then
+                ' Here against the previous one stepped on by the trend.
+                If OriginalData(posValue) > pastData(Range - 2) + pastLowerLimit And OriginalData(posValue) < pastData(Range - 2) + pastUpperLimit Then
                     computedValues(posValue) = OriginalData(posValue)
                 Else
-                    computedValues(posValue) = pastData(Range - 1) - pastTrend
+                    computedValues(posValue) = pastData(Range - 2) + pastTrend
                 End If
 
 
@@ -400,9 +402,9 @@ Public Class AsyncTrackEdit
                     pastUpperLimit = -(Math.Abs(pastTrend) - Math.Abs(pastTrend) * Tollerance)
                 End If
 
-                If OriginalData(posValue) >= futureData(0) + futureLowerLimit And OriginalData(posValue) <= futureData(0) + futureUpperLimit Then
+                If OriginalData(posValue) >= futureData(1) - futureUpperLimit And OriginalData(posValue) <= futureData(1) - futureLowerLimit Then
                     computedValues(posValue) = OriginalData(posValue)
-                ElseIf OriginalData(posValue) >= pastData(0) + pastLowerLimit And OriginalData(posValue) <= pastData(0) + pastUpperLimit Then
+                ElseIf OriginalData(posValue) >= pastData(1) - pastUpperLimit And OriginalData(posValue) <= pastData(1) - pastLowerLimit Then
                     computedValues(posValue) = OriginalData(posValue)
                 Else
                     ' Averages both neighbours stepped back by their trends: next 12 with trend 1

@@ -48,6 +48,13 @@ Public Class TrackEditTests
             Assert.Equal(30.0, edited(8), 9)
             Assert.All(edited.Where(Function(v, i) i <> 8), Sub(v) Assert.Equal(10.0, v, 9))
         Next
+
+        ' A clean rising series with a little noise keeps every value, at both ends too.
+        Dim rising = {0, 1, 2, 3, 4.2, 5, 6, 7, 8, 9, 10, 11}
+        Dim clean = TrackWithValues(rising)
+        Await New AsyncTrackEdit().DespikeTracksAsync(New AsyncTrackEdit.EditSettings With {.TrackFiles = New List(Of TrackLine) From {clean},
+            .SpikeRange = 3, .SpikeTollerance = 0.5, .ValueToEdit = AsyncTrackEdit.EditValue.Heading})
+        Assert.Equal(rising, clean.Points.Select(Function(p) p.Heading))
     End Function
 
     <Fact>
@@ -67,6 +74,12 @@ Public Class TrackEditTests
         Assert.Equal(4 / 9, smoothed(3), 9)
         Assert.Equal(0.0, smoothed(4))
         Assert.Equal(101.0, track.Points(1).Position.Y, 9)
+
+        ' A track too short for any window keeps its values.
+        Dim pair = TrackWithValues({1, 5})
+        Await New AsyncTrackEdit().SmoothTracksAsync(New AsyncTrackEdit.EditSettings With {.TrackFiles = New List(Of TrackLine) From {pair},
+            .SmoothIterations = 1, .SmoothRange = 1, .ValueToEdit = AsyncTrackEdit.EditValue.PositionXY})
+        Assert.Equal({1.0, 5.0}, pair.Points.Select(Function(p) p.Position.X))
     End Function
 
 End Class
