@@ -82,6 +82,8 @@ Public Class AsyncStreamImport
                 If fields.Count > 0 Then
                     Dim FieldCount = fields.Count
                     Dim maxColumn = Settings.GetMaxColumn
+                    ' A row with fewer fields than the highest configured column is skipped.
+                    If FieldCount < maxColumn Then Continue While
                     CurrentPoint = New TrackPoint
                     ' X and Y fall back to 0 when absent or unparsable, while the other numeric
                     ' fields fall back to NaN. TryParse uses the current culture, so the decimal
@@ -347,21 +349,21 @@ Public Class AsyncStreamImport
 
                         Timestring = Timestring & currentLine.Substring(73, 6)
 
-                        If Double.TryParse(NameSTR, Value) Then
+                        If Double.TryParse(NameSTR, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                             CurrentPoint.Position.X = Value
                         Else
                             CurrentPoint.Position.X = 0
                         End If
 
                         NameSTR = currentLine.Substring(55, 9)
-                        If Double.TryParse(NameSTR, Value) Then
+                        If Double.TryParse(NameSTR, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                             CurrentPoint.Position.Y = Value
                         Else
                             CurrentPoint.Position.Y = 0
                         End If
 
 
-                        If Double.TryParse(stringValz, Value) Then
+                        If Double.TryParse(stringValz, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                             ' Depth is stored negated, so a depth of 25.0 becomes Z = -25.0.
                             CurrentPoint.Position.Z = -Value
                         Else

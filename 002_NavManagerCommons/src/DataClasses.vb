@@ -44,34 +44,34 @@ Public Class TrackLine
                         t.EventNumber = 0
                     End If
                     Dim tempDouble As Double
-                    If Double.TryParse(node.Element("MetricKP").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("MetricKP").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.MetricKP = tempDouble
                     Else
                         ' NaN marks a missing value here and in the fields below, matching the
                         ' TrackPoint defaults.
                         t.MetricKP = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("DCC").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("DCC").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.DCC = tempDouble
                     Else
                         t.DCC = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("Heading").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("Heading").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.Heading = tempDouble
                     Else
                         t.Heading = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("FishLayback").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("FishLayback").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.FishLayback = tempDouble
                     Else
                         t.FishLayback = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("FishOffset").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("FishOffset").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.FishOffset = tempDouble
                     Else
                         t.FishOffset = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("FishHeight").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("FishHeight").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.FishHeight = tempDouble
                     Else
                         t.FishHeight = Double.NaN
@@ -82,17 +82,17 @@ Public Class TrackLine
                     ' Within three parts, an unreadable X or Y becomes 0 and an unreadable Z
                     ' becomes NaN.
                     If locParts.Count = 3 Then
-                        If Double.TryParse(locParts(0), tempDouble) Then
+                        If Double.TryParse(locParts(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                             t.Position.X = tempDouble
                         Else
                             t.Position.X = 0.0
                         End If
-                        If Double.TryParse(locParts(1), tempDouble) Then
+                        If Double.TryParse(locParts(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                             t.Position.Y = tempDouble
                         Else
                             t.Position.Y = 0.0
                         End If
-                        If Double.TryParse(locParts(2), tempDouble) Then
+                        If Double.TryParse(locParts(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                             t.Position.Z = tempDouble
                         Else
                             t.Position.Z = Double.NaN
@@ -129,32 +129,32 @@ Public Class TrackLine
                         t.EventNumber = 0
                     End If
                     Dim tempDouble As Double
-                    If Double.TryParse(node.Element("MetricKP").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("MetricKP").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.MetricKP = tempDouble
                     Else
                         t.MetricKP = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("DCC").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("DCC").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.DCC = tempDouble
                     Else
                         t.DCC = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("Heading").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("Heading").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.Heading = tempDouble
                     Else
                         t.Heading = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("FishLayback").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("FishLayback").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.FishLayback = tempDouble
                     Else
                         t.FishLayback = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("FishOffset").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("FishOffset").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.FishOffset = tempDouble
                     Else
                         t.FishOffset = Double.NaN
                     End If
-                    If Double.TryParse(node.Element("FishHeight").Value, tempDouble) Then
+                    If Double.TryParse(node.Element("FishHeight").Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                         t.FishHeight = tempDouble
                     Else
                         t.FishHeight = Double.NaN
@@ -162,17 +162,17 @@ Public Class TrackLine
                     Dim locString = node.Element("Position").Value
                     Dim locParts = locString.Split("|"c)
                     If locParts.Count = 3 Then
-                        If Double.TryParse(locParts(0), tempDouble) Then
+                        If Double.TryParse(locParts(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                             t.Position.X = tempDouble
                         Else
                             t.Position.X = 0.0
                         End If
-                        If Double.TryParse(locParts(1), tempDouble) Then
+                        If Double.TryParse(locParts(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                             t.Position.Y = tempDouble
                         Else
                             t.Position.Y = 0.0
                         End If
-                        If Double.TryParse(locParts(2), tempDouble) Then
+                        If Double.TryParse(locParts(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tempDouble) Then
                             t.Position.Z = tempDouble
                         Else
                             t.Position.Z = Double.NaN

@@ -28,12 +28,12 @@ Public Class P190Offset
         ' Each field is parsed in its own Try, so a missing or bad X resets only X and leaves the
         ' others as read.
         Try
-            X = CDbl(value.Element("X").Value)
+            X = Double.Parse(value.Element("X").Value, Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
             X = 0
         End Try
         Try
-            Y = CDbl(value.Element("Y").Value)
+            Y = Double.Parse(value.Element("Y").Value, Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
             Y = 0
         End Try

@@ -208,7 +208,7 @@ Public Class FlagKpProperties
                 Me.iInterval = 500
             End Try
             Try
-                Me.iOffset = CDbl(rXElement.Element("Offset").Value)
+                Me.iOffset = Double.Parse(rXElement.Element("Offset").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.iOffset = 75
             End Try
@@ -218,7 +218,7 @@ Public Class FlagKpProperties
                 Me.iFont = "Arial"
             End Try
             Try
-                Me.iFontSize = CDbl(rXElement.Element("FontSize").Value)
+                Me.iFontSize = Double.Parse(rXElement.Element("FontSize").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.iFontSize = 12.5
             End Try
@@ -235,12 +235,12 @@ Public Class FlagKpProperties
                 Me.iShape = FlagType.Diamond
             End Try
             Try
-                Me.iShapeWidth = CDbl(rXElement.Element("ShapeWidth").Value)
+                Me.iShapeWidth = Double.Parse(rXElement.Element("ShapeWidth").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.iShapeWidth = 75
             End Try
             Try
-                Me.iShapeHeight = CDbl(rXElement.Element("ShapeHeight").Value)
+                Me.iShapeHeight = Double.Parse(rXElement.Element("ShapeHeight").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.iShapeHeight = 75
             End Try

@@ -165,9 +165,9 @@ Public Class FlagTpProperties
         With value.Root
             If .Name = "FlagTpProperties" Then
                 Try : iFontName = .Element("FontName").Value : Catch ex As Exception : iFontName = "Arial" : End Try
-                Try : iFontSize = .Element("FontSize").Value : Catch ex As Exception : iFontSize = 12.5 : End Try
+                Try : iFontSize = Double.Parse(.Element("FontSize").Value, System.Globalization.CultureInfo.InvariantCulture) : Catch ex As Exception : iFontSize = 12.5 : End Try
                 Try : iShapeType = System.Enum.Parse(GetType(MarkType), .Element("ShapeType").Value) : Catch ex As Exception : iShapeType = MarkType.Circle : End Try
-                Try : iShapeSize = .Element("ShapeSize").Value : Catch ex As Exception : iShapeSize = 25.0 : End Try
+                Try : iShapeSize = Double.Parse(.Element("ShapeSize").Value, System.Globalization.CultureInfo.InvariantCulture) : Catch ex As Exception : iShapeSize = 25.0 : End Try
                 Try : iIsShapeAlign = .Element("IsShapeAlign").Value : Catch ex As Exception : iIsShapeAlign = False : End Try
                 Try : iIsInfoEnable = .Element("IsInfoEnable").Value : Catch ex As Exception : iIsInfoEnable = False : End Try
                 Try : iInfoGdec = .Element("DegreeDecimals").Value : Catch ex As Exception : iInfoGdec = 2 : End Try

@@ -93,14 +93,14 @@ Public Class TrackProperties
 
             Try
                 'read track font height
-                Me.TrackFontHeight = value.Root.Element("TrackFontHeight").Value
+                Me.TrackFontHeight = Double.Parse(value.Root.Element("TrackFontHeight").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.TrackFontHeight = 10
             End Try
 
             Try
                 'read track font width
-                Me.TrackFontWidth = value.Root.Element("TrackFontWidth").Value
+                Me.TrackFontWidth = Double.Parse(value.Root.Element("TrackFontWidth").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.TrackFontWidth = 10
             End Try
@@ -122,7 +122,7 @@ Public Class TrackProperties
 
             Try
                 'read track Size
-                Me.TrackSize = value.Root.Element("TrackSize").Value
+                Me.TrackSize = Double.Parse(value.Root.Element("TrackSize").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.TrackSize = 10
             End Try
@@ -152,14 +152,14 @@ Public Class TrackProperties
 
             Try
                 'read Lable font height
-                Me.LabelFontHeight = value.Root.Element("LabelFontHeight").Value
+                Me.LabelFontHeight = Double.Parse(value.Root.Element("LabelFontHeight").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.LabelFontHeight = 10
             End Try
 
             Try
                 'read Lable font width
-                Me.LabelFontWidth = value.Root.Element("LabelFontWidth").Value
+                Me.LabelFontWidth = Double.Parse(value.Root.Element("LabelFontWidth").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.LabelFontWidth = 10
             End Try
@@ -168,7 +168,7 @@ Public Class TrackProperties
                 'read Lable font Alignement
                 Me.LabelFontAlign = [Enum].Parse(GetType(FontAlignements), value.Root.Element("LabelFontAlign").Value)
             Catch ex As System.Exception
-                Me.LabelFontAlign = FontAlignements.LeftTop
+                Me.LabelFontAlign = FontAlignements.LeftCenter
             End Try
 
 
@@ -215,7 +215,7 @@ Public Class TrackProperties
 
             Try
                 'read Simbol Size
-                Me.SimbolSize = value.Root.Element("SimbolSize").Value
+                Me.SimbolSize = Double.Parse(value.Root.Element("SimbolSize").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Me.SimbolSize = 10
             End Try
@@ -246,9 +246,9 @@ Public Class TrackProperties
             End Try
 
             Try
-                Me.OrientationAngle = value.Root.Element("OrientationAngle").Value
+                Me.OrientationAngle = Double.Parse(value.Root.Element("OrientationAngle").Value, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
-                Me.OrientationAngle = 10
+                Me.OrientationAngle = 0
             End Try
         End If
 

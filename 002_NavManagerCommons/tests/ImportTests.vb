@@ -17,7 +17,8 @@ Public Class ImportTests
         Assert.Equal(12, first.EventNumber)
         Assert.Equal(New Date(2026, 3, 1, 10, 0, 0), first.Time)
         Assert.Equal(1500.0, first.MetricKP, 6)
-        ' Unparsable numbers: Y falls back to 0, KP to NaN.
+        ' A row short of columns is skipped. Unparsable numbers: Y falls back to 0, KP to NaN.
+        Assert.Equal(500010.0, tracks(0).Points(1).Position.X)
         Dim broken = tracks(1).Points(0)
         Assert.Equal(0.0, broken.Position.Y)
         Assert.True(Double.IsNaN(broken.MetricKP))
@@ -26,7 +27,10 @@ Public Class ImportTests
 
     <Fact>
     Public Async Function P190FileGivesTracksNamedByPrefixAndLineFromItsDataRecords() As Task
+        ' Read on a machine whose decimal separator is a comma.
+        Dim previous = UseCommaCulture()
         Dim tracks = Await New AsyncStreamImport().GetTrackDocumentAsync(File.OpenRead(DataPath("survey.p190")), 2026)
+        Globalization.CultureInfo.CurrentCulture = previous
 
         Assert.Equal({"Site-AL1", "Site-AL2"}, tracks.Select(Function(t) t.Name))
         Assert.Equal({101, 102}, tracks(0).Points.Select(Function(p) p.EventNumber))

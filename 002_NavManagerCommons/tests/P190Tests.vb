@@ -101,7 +101,10 @@ Public Class P190Tests
         Next
         Dim xml = header.ToXml().ToString()
 
+        ' Loaded on a machine whose decimal separator is a comma.
+        Dim previous = UseCommaCulture()
         Dim loaded As New P190Header(XElement.Parse(xml))
+        CultureInfo.CurrentCulture = previous
 
         Assert.Equal(xml, loaded.ToXml().ToString())
         Assert.Equal(header.GetHeaderStrings(), loaded.GetHeaderStrings())

@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Text
 
@@ -11,5 +12,18 @@ Module TestData
 
     Function TextStream(text As String) As Stream
         Return New MemoryStream(Encoding.UTF8.GetBytes(text))
+    End Function
+
+    ''' <summary>
+    ''' Makes the current culture write 1.234,5, as a machine set up for German does, and hands
+    ''' back the culture it replaced.
+    ''' </summary>
+    Function UseCommaCulture() As CultureInfo
+        Dim previous = CultureInfo.CurrentCulture
+        Dim culture = CType(CultureInfo.InvariantCulture.Clone(), CultureInfo)
+        culture.NumberFormat.NumberDecimalSeparator = ","
+        culture.NumberFormat.NumberGroupSeparator = "."
+        CultureInfo.CurrentCulture = culture
+        Return previous
     End Function
 End Module

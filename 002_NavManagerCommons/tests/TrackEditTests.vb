@@ -16,11 +16,15 @@ Public Class TrackEditTests
         Dim imported = (Await New AsyncStreamImport().GetTrackDocumentAsync(File.OpenRead(DataPath("log.csv")), settings))(0)
         Dim saved As New TrackLine(XDocument.Parse(imported.ToXmlDocument().ToString()))
         saved.Points.RemoveAt(1)
-        saved.Points(0).Position = New Point3D(1, 2, 3)
+        saved.Points(0).Position = New Point3D(1.5, 2, 3)
 
+        ' Loaded back on a machine whose decimal separator is a comma.
+        Dim previous = UseCommaCulture()
         Dim reloaded As New TrackLine(XDocument.Parse(saved.ToXmlDocument().ToString()))
+        Globalization.CultureInfo.CurrentCulture = previous
 
         Assert.Equal("L-1", reloaded.Name)
+        Assert.Equal(1.5, reloaded.Points.Single().Position.X)
         Assert.Equal(3.0, reloaded.Points.Single().Position.Z)
         Assert.Equal(New Date(2026, 3, 1, 10, 0, 1), reloaded.OriginalPoints(1).Time)
         Assert.Equal(500000.0, reloaded.OriginalPoints(0).Position.X)
