@@ -1100,9 +1100,9 @@ Public Class FilesToDxf
     ''' leaves the label value unset. The caller sets layer and colour.
     ''' </summary>
     Private Function GetKpFlagEntities(BasePoint As JakRoute.RoutePoint, DistanceType As JakRoute.Route.DistanceType, Style As FlagKpProperties) As List(Of EntityObject)
-        ' A new text style named FlagStyle is made on every call, using the font of this flag
-        ' kind.
-        Dim Font As New TextStyle("FlagStyle", Style.FontName & ".ttf")
+        ' A new text style named after the KP kind, such as ForwardGridKPFlagStyle, is made on
+        ' every call, using the font of this flag kind.
+        Dim Font As New TextStyle(DistanceType.ToString & "FlagStyle", Style.FontName & ".ttf")
 
         Dim TdFlagAttack As New Line
         Dim TdFlagContour As New Polyline

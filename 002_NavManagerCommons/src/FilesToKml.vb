@@ -267,18 +267,18 @@ Public Class FilesToKml
                     AuxPointString &= Angles.RadDeg(AuxPoint2D.Y).ToString(CultureInfo.InvariantCulture) & ",0"
                     ' Every 1000th sample closes the current LineString inside the MultiGeometry.
                     ' The first chunk holds samples 0 to 1000 (1001 tuples), and later chunks hold
-                    ' 1001 to 2000, 2001 to 3000 and so on. The closing sample is appended without
-                    ' a trailing space.
+                    ' 1000 to 2000, 2000 to 3000 and so on, so the closing sample also opens the
+                    ' next chunk. It closes its chunk without a trailing space.
                     If i Mod 1000 = 0 And i > 0 Then
                         LinePointString &= AuxPointString
                         RouteLine_Geometry.Add(New XElement("LineString", New XElement("coordinates", LinePointString)))
-                        LinePointString = ""
+                        LinePointString = AuxPointString & " "
                     Else
                         LinePointString &= AuxPointString & " "
                     End If
                 Next
                 ' This flushes the samples left after the last full chunk as the final LineString.
-                ' When the last i is a multiple of 1000, this string is empty.
+                ' When the last i is a multiple of 1000, this string holds only that sample.
                 RouteLine_Geometry.Add(New XElement("LineString", New XElement("coordinates", LinePointString)))
 
                 RouteLine_Placemark.Add(RouteLine_Geometry)
@@ -424,7 +424,7 @@ Public Class FilesToKml
                         If i Mod 1000 = 0 And i > 0 Then
                             TrackPointString &= AuxPointString
                             TrackLine_Geometry.Add(New XElement("LineString", New XElement("coordinates", TrackPointString)))
-                            TrackPointString = ""
+                            TrackPointString = AuxPointString & " "
                         Else
                             TrackPointString &= AuxPointString & " "
                         End If

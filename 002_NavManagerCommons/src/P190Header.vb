@@ -740,10 +740,10 @@ Public Class P190Header
                                 ' A word over 74 characters is split so that the first part fills
                                 ' the current line to 74 columns. For example, with lineLen 6 a
                                 ' 100-character word keeps 68 characters here and moves the other
-                                ' 32 to a new "H2600 " line.
+                                ' 32 to a new "H2600 " line; a longer rest takes 67 characters a line.
                                 Dim tmpStr As String = strArr(i).Substring(0, 74 - lineLen)
                                 Dim tmpStr1 As String = strArr(i).Substring(74 - lineLen, strArr(i).Length - tmpStr.Length)
-                                hs &= tmpStr & vbCrLf & "H2600 " & tmpStr1 & " "
+                                hs &= tmpStr & vbCrLf & "H2600 " & String.Join(vbCrLf & "H2600 ", tmpStr1.Chunk(67).Select(Function(c) New String(c))) & " "
                             Else
                                 hs &= vbCrLf & "H2600 " & strArr(i) & " "
                             End If
