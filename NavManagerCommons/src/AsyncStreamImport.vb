@@ -371,7 +371,7 @@ Public Class AsyncStreamImport
                         End If
 
                         If Integer.TryParse(PointString, intValue) Then
-                            CurrentPoint.EventNumber = CInt(intValue)
+                            CurrentPoint.EventNumber = intValue
                         Else
                             CurrentPoint.EventNumber = CurrentTrack.Points.Count
                         End If

@@ -1,5 +1,4 @@
 Public Class P190Offset
-    Inherits Object
     Public Property Name As String
     Public Property IsPolar As Boolean
     Public Property X As Double
@@ -54,7 +53,6 @@ Public Class P190Offset
 End Class
 
 Public Class P190PointIdentity
-    Inherits Object
 #Region "'Enumerations'"
     Public Enum PointID
         CentreOfSource
@@ -293,7 +291,6 @@ Public Class P190VerticalDatums
 End Class
 
 Public Class P190Vessel
-    Inherits Object
 #Region "properties"
     Public Property Name As String = "Not defined"
     Public Property Streamers As New List(Of String)

@@ -230,7 +230,7 @@ Public Class FlagKpProperties
             Try
                 ' Enum.Parse accepts the member names that ToXmlDocument writes, such as
                 ' "Ellipse", as well as numeric strings.
-                Me.iShape = CInt([Enum].Parse(GetType(FlagType), rXElement.Element("ShapeType").Value))
+                Me.iShape = [Enum].Parse(GetType(FlagType), rXElement.Element("ShapeType").Value)
             Catch ex As Exception
                 Me.iShape = FlagType.Diamond
             End Try
@@ -245,12 +245,12 @@ Public Class FlagKpProperties
                 Me.iShapeHeight = 75
             End Try
             Try
-                Me.iRotation = CInt([Enum].Parse(GetType(FlagRotations), rXElement.Element("Rotation").Value))
+                Me.iRotation = [Enum].Parse(GetType(FlagRotations), rXElement.Element("Rotation").Value)
             Catch ex As Exception
                 Me.iRotation = FlagRotations.Zero
             End Try
             Try
-                Me.iSide = CInt([Enum].Parse(GetType(Sides), rXElement.Element("Side").Value))
+                Me.iSide = [Enum].Parse(GetType(Sides), rXElement.Element("Side").Value)
             Catch ex As Exception
                 Me.iSide = Sides.Left
             End Try

@@ -325,7 +325,7 @@ Public Class P190Header
         If value.Name = "P190Header" Then
             ' Survey Area
             Try
-                SrvArea = CStr(value.Element("SurveyArea").Element("Value").Value)
+                SrvArea = value.Element("SurveyArea").Element("Value").Value
                 IsSurveyAreaEnabled = CBool(value.Element("SurveyArea").Element("Enabled").Value)
             Catch ex As Exception
                 SrvArea = ""
@@ -334,7 +334,7 @@ Public Class P190Header
 
             ' Survey Detail
             Try
-                SrvDetail = CStr(value.Element("SurveyDetails").Element("Value").Value)
+                SrvDetail = value.Element("SurveyDetails").Element("Value").Value
                 IsSurveyDetailEnabled = CBool(value.Element("SurveyDetails").Element("Enabled").Value)
             Catch ex As Exception
                 SrvDetail = ""
@@ -345,7 +345,7 @@ Public Class P190Header
             Try
                 ' This goes through the property, so the 48-character cut applies here. The field
                 ' assignments above and below bypass the setter.
-                TapeVersion = CStr(value.Element("TapeVersion").Element("Value").Value)
+                TapeVersion = value.Element("TapeVersion").Element("Value").Value
                 IsTapeVersionEnabled = CBool(value.Element("TapeVersion").Element("Enabled").Value)
             Catch ex As Exception
                 TapeVersion = ""
@@ -354,7 +354,7 @@ Public Class P190Header
 
             ' Line Prefix
             Try
-                LinePrfx = CStr(value.Element("LinePrefix").Element("Value").Value)
+                LinePrfx = value.Element("LinePrefix").Element("Value").Value
                 IsLinePrefixEnabled = CBool(value.Element("LinePrefix").Element("Enabled").Value)
             Catch ex As Exception
                 LinePrfx = ""
@@ -363,7 +363,7 @@ Public Class P190Header
 
             ' Client Details
             Try
-                DetClient = CStr(value.Element("ClientDetails").Element("Value").Value)
+                DetClient = value.Element("ClientDetails").Element("Value").Value
                 IsClientDetailsEnabled = CBool(value.Element("ClientDetails").Element("Enabled").Value)
             Catch ex As Exception
                 DetClient = ""
@@ -372,7 +372,7 @@ Public Class P190Header
 
             ' Geophisical Contractor details
             Try
-                DetGeoph = CStr(value.Element("GeophisicalContractorDetails").Element("Value").Value)
+                DetGeoph = value.Element("GeophisicalContractorDetails").Element("Value").Value
                 IsGeophisicalContractorDetailsEnabled = CBool(value.Element("GeophisicalContractorDetails").Element("Enabled").Value)
             Catch ex As Exception
                 DetGeoph = ""
@@ -381,7 +381,7 @@ Public Class P190Header
 
             ' Positioning Contractor details
             Try
-                DetPos = CStr(value.Element("PositioningContractorDetails").Element("Value").Value)
+                DetPos = value.Element("PositioningContractorDetails").Element("Value").Value
                 IsPositioningContractorDetailsEnabled = CBool(value.Element("PositioningContractorDetails").Element("Enabled").Value)
             Catch ex As Exception
                 DetPos = ""
@@ -390,7 +390,7 @@ Public Class P190Header
 
             ' Positioning Processing details
             Try
-                DetProc = CStr(value.Element("PositioningProcessingDetails").Element("Value").Value)
+                DetProc = value.Element("PositioningProcessingDetails").Element("Value").Value
                 IsPositioningProcessingDetailsEnabled = CBool(value.Element("PositioningProcessingDetails").Element("Enabled").Value)
             Catch ex As Exception
                 DetProc = ""
@@ -399,7 +399,7 @@ Public Class P190Header
 
             ' Positioning System details
             Try
-                DetSys = CStr(value.Element("PositioningSystemDetails").Element("Value").Value)
+                DetSys = value.Element("PositioningSystemDetails").Element("Value").Value
                 IsPositioningSystemDetailsEnabled = CBool(value.Element("PositioningSystemDetails").Element("Enabled").Value)
             Catch ex As Exception
                 DetSys = ""
@@ -408,7 +408,7 @@ Public Class P190Header
 
             ' Annotations
             Try
-                Annotations = CStr(value.Element("Annotations").Element("Value").Value)
+                Annotations = value.Element("Annotations").Element("Value").Value
                 IsAnnotationEnabled = CBool(value.Element("Annotations").Element("Enabled").Value)
             Catch ex As Exception
                 Annotations = ""
@@ -419,7 +419,7 @@ Public Class P190Header
             Try
                 ' ParseExact accepts only the yyyy-MM-dd form that ToXml writes. Any other text
                 ' falls back to the current time and disables the record.
-                SrvDate = Date.ParseExact(CStr(value.Element("SurveyDate").Element("Value").Value), "yyyy-MM-dd", InvCult)
+                SrvDate = Date.ParseExact(value.Element("SurveyDate").Element("Value").Value, "yyyy-MM-dd", InvCult)
                 IsSurveyDateEnabled = CBool(value.Element("SurveyDate").Element("Enabled").Value)
             Catch ex As Exception
                 ' On fallback the date is the time of loading, not a stored value.
@@ -428,7 +428,7 @@ Public Class P190Header
             End Try
             ' Tape Date
             Try
-                TapeDate = Date.ParseExact(CStr(value.Element("TapeDate").Element("Value").Value), "yyyy-MM-dd", InvCult)
+                TapeDate = Date.ParseExact(value.Element("TapeDate").Element("Value").Value, "yyyy-MM-dd", InvCult)
                 IsTapeDateEnabled = CBool(value.Element("TapeDate").Element("Enabled").Value)
             Catch ex As Exception
                 TapeDate = Date.Now
