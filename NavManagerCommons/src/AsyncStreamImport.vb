@@ -38,17 +38,13 @@ Public Class AsyncStreamImport
 
     Private Function ToRoute(FileToParse As Stream, RouteName As String) As Route
 
-        Dim Result As New Route(FileToParse) With {.Name = RouteName}
-
-        Return Result
+        Return New Route(FileToParse) With {.Name = RouteName}
 
     End Function
 
     Private Function ToTerrain(FileToParse As Stream, TerrainName As String) As Grid
 
-        Dim Result As New Grid(FileToParse) With {.Name = TerrainName}
-
-        Return Result
+        Return New Grid(FileToParse) With {.Name = TerrainName}
 
     End Function
 
@@ -299,7 +295,7 @@ Public Class AsyncStreamImport
 
             Dim CurrentTrack As New TrackLine
             Dim CurrentPoint As TrackPoint
-            Dim LineType, Namedec, NameSTR, FixDec, FixString, PointString, LatString, LonString, Quality, stringZ, stringValz As String
+            Dim LineType, Namedec, NameSTR, PointString, stringZ As String
             Dim Charcount As Integer
             Dim Value As Double
             Dim intValue As Integer
@@ -330,17 +326,11 @@ Public Class AsyncStreamImport
                     ' The last character read is at zero-based index 78 (73 + 6), so 79 characters
                     ' is the shortest record that holds every field used.
                     If Charcount = 80 Or Charcount = 79 Then 'regular data
-                        Quality = currentLine.Substring(0, 1)
                         ' Offsets are zero-based: line name 1–12, easting 46–54, northing 55–63,
                         ' depth 64–69, day-of-year 70–72, time 73–78.
                         Namedec = currentLine.Substring(1, 12)
-                        FixDec = currentLine.Substring(13, 3)
-                        FixString = currentLine.Substring(16, 3)
                         PointString = currentLine.Substring(19, 6)
-                        LatString = currentLine.Substring(25, 10)
-                        LonString = currentLine.Substring(35, 11)
                         stringZ = currentLine.Substring(64, 6)
-                        stringValz = stringZ.Substring(0, 6)
 
                         NameSTR = currentLine.Substring(46, 9)
                         ' The string is built as the year, then the three-digit day-of-year, then
@@ -363,7 +353,7 @@ Public Class AsyncStreamImport
                         End If
 
 
-                        If Double.TryParse(stringValz, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
+                        If Double.TryParse(stringZ, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                             ' Depth is stored negated, so a depth of 25.0 becomes Z = -25.0.
                             CurrentPoint.Position.Z = -Value
                         Else

@@ -52,7 +52,6 @@ Public Class FilesToDxf
         ' current one's; both feed the label and symbol filter.
         Dim EventNumberStart As Integer
         Dim EventNumberFirst As Integer
-        Dim HeadingDir As Double
         Dim HeadingDegree As Double
         Dim LabelTextHeading As Double
         Dim LabelTextHeadingOffset As Double

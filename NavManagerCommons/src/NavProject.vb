@@ -65,30 +65,24 @@ Public Class NavProject
     Public Sub New(ByVal ProjectFile As XDocument)
         Dim gumlEle As XElement = ProjectFile.Root
         Try
-            Dim tempname As String = gumlEle.Element("Name").Value
-            Name = tempname
+            Name = gumlEle.Element("Name").Value
         Catch ex As Exception
-            Dim tempname As String = "test"
         End Try
 
         Try
-            Dim TempProjection As Projections = Projections.FromXml(gumlEle.Element("Projection"))
-            ProjectCRS = TempProjection
+            ProjectCRS = Projections.FromXml(gumlEle.Element("Projection"))
         Catch ex As Exception
         End Try
     End Sub
     Public Sub New(ByVal ProjectFile As XDocument, BaseFolder As String)
         Dim gumlEle As XElement = ProjectFile.Root
         Try
-            Dim tempname As String = gumlEle.Element("Name").Value
-            Name = tempname
+            Name = gumlEle.Element("Name").Value
         Catch ex As Exception
-            Dim tempname As String = "test"
         End Try
 
         Try
-            Dim TempProjection As Projections = Projections.FromXml(gumlEle.Element("Projection"))
-            ProjectCRS = TempProjection
+            ProjectCRS = Projections.FromXml(gumlEle.Element("Projection"))
         Catch ex As Exception
         End Try
 
