@@ -37,14 +37,14 @@ Public Class FileToCoda
     ''' Builds a tab-separated table with one line per track point. Every line always has 11 fields,
     ''' so columns stay aligned with the header whether or not a column is selected.
     ''' </summary>
-    Private Function ToCodaDocument(bgwArgs As ExportArguments) As String
+    Private Function ToCodaDocument(ExportSettings As ExportArguments) As String
         Dim CultureEnUs As CultureInfo = CultureInfo.InvariantCulture
         Dim hStr As String = ""
-        Dim TrackFile As TrackLine = New TrackLine(bgwArgs.TrackFile)
+        Dim TrackFile As TrackLine = New TrackLine(ExportSettings.TrackFile)
         ' The header always names all 11 columns, whatever columns are selected. The field order
         ' in the loop below must match this order: time, fix, easting, northing, heading, KP, DCC,
         ' layback, offset, fish height, water depth.
-        If bgwArgs.Fields.HeaderLine Then
+        If ExportSettings.Fields.HeaderLine Then
             hStr = "DATE_UTC" & Constants.vbTab
             hStr &= "FIXNO" & Constants.vbTab
             hStr &= "EASTING" & Constants.vbTab
@@ -61,13 +61,13 @@ Public Class FileToCoda
         For Each ThisPoint As TrackPoint In TrackFile.Points
             ' The time column has no switch and is written for every point.
             hStr &= FormatPosixTime(ThisPoint.Time)
-            If bgwArgs.Fields.EventNumber Then
+            If ExportSettings.Fields.EventNumber Then
                 hStr &= Constants.vbTab & ThisPoint.EventNumber.ToString(CultureEnUs) 'CoDA fix no
             Else
                 ' A "*" marks a field that is not selected, keeping its column position.
                 hStr &= Constants.vbTab & "*" 'CoDA fix no
             End If
-            If bgwArgs.Fields.PositionX Then
+            If ExportSettings.Fields.PositionX Then
                 ' Only NaN counts as a missing value here; other values, infinities included, go
                 ' through ToString.
                 If Double.IsNaN(ThisPoint.Position.X) Then
@@ -78,7 +78,7 @@ Public Class FileToCoda
             Else
                 hStr &= Constants.vbTab & "*" 'CoDA easting
             End If
-            If bgwArgs.Fields.PositionY Then
+            If ExportSettings.Fields.PositionY Then
                 If Double.IsNaN(ThisPoint.Position.Y) Then
                     hStr &= Constants.vbTab & "*" 'CoDA northing
                 Else
@@ -88,7 +88,7 @@ Public Class FileToCoda
                 hStr &= Constants.vbTab & "*" 'CoDA northing 
             End If
 
-            If bgwArgs.Fields.Heading Then
+            If ExportSettings.Fields.Heading Then
                 If Double.IsNaN(ThisPoint.Heading) Then
                     hStr &= Constants.vbTab & "*" 'CoDA heading 
                 Else
@@ -98,7 +98,7 @@ Public Class FileToCoda
             Else
                 hStr &= Constants.vbTab & "*" 'CoDA heading 
             End If
-            If bgwArgs.Fields.KP Then
+            If ExportSettings.Fields.KP Then
                 If Double.IsNaN(ThisPoint.MetricKP) Then
                     hStr &= Constants.vbTab & "*"
                 Else
@@ -109,7 +109,7 @@ Public Class FileToCoda
             Else
                 hStr &= Constants.vbTab & "*"
             End If
-            If bgwArgs.Fields.DCC Then
+            If ExportSettings.Fields.DCC Then
                 If Double.IsNaN(ThisPoint.DCC) Then
                     hStr &= Constants.vbTab & "*"
                 Else
@@ -118,7 +118,7 @@ Public Class FileToCoda
             Else
                 hStr &= Constants.vbTab & "*"
             End If
-            If bgwArgs.Fields.FishLayback Then
+            If ExportSettings.Fields.FishLayback Then
                 If Double.IsNaN(ThisPoint.FishLayback) Then
                     hStr &= Constants.vbTab & "*"
                 Else
@@ -127,7 +127,7 @@ Public Class FileToCoda
             Else
                 hStr &= Constants.vbTab & "*"
             End If
-            If bgwArgs.Fields.FishOffset Then
+            If ExportSettings.Fields.FishOffset Then
                 If Double.IsNaN(ThisPoint.FishOffset) Then
                     hStr &= Constants.vbTab & "*"
                 Else
@@ -136,7 +136,7 @@ Public Class FileToCoda
             Else
                 hStr &= Constants.vbTab & "*"
             End If
-            If bgwArgs.Fields.FishHeight Then
+            If ExportSettings.Fields.FishHeight Then
                 If Double.IsNaN(ThisPoint.FishHeight) Then
                     hStr &= Constants.vbTab & "*"
                 Else
@@ -147,7 +147,7 @@ Public Class FileToCoda
             End If
             ' Water depth comes from Position.Z and is the last column, matching WATER_DEPTH at
             ' the end of the header.
-            If bgwArgs.Fields.PositionZ Then
+            If ExportSettings.Fields.PositionZ Then
                 If Double.IsNaN(ThisPoint.Position.Z) Then
                     hStr &= Constants.vbTab & "*"
                 Else

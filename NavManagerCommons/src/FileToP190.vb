@@ -38,33 +38,33 @@ Public Class FileToP190
     ''' characters: 1 + 15 + 3 + 6 + 10 + 11 + 9 + 9 + 6 + 9 + 1. PadLeft and PadRight only pad and
     ''' never cut, so a longer value shifts every column after it.
     ''' </summary>
-    Private Function ToP190Document(bgwArgs As ExportArguments) As String
+    Private Function ToP190Document(ExportSettings As ExportArguments) As String
         Dim CultureEnUs As CultureInfo = CultureInfo.InvariantCulture
 
         Dim hStr As String = ""
-        Dim TrackFile As New TrackLine(bgwArgs.TrackFile)
+        Dim TrackFile As New TrackLine(ExportSettings.TrackFile)
 
 
         ' With header records off the text starts empty, so an empty track gives an empty string.
-        If bgwArgs.WriteHeaderRecords Then
-            hStr = bgwArgs.HeaderInfo.GetHeaderStrings()
+        If ExportSettings.WriteHeaderRecords Then
+            hStr = ExportSettings.HeaderInfo.GetHeaderStrings()
         End If
 
         For i As Integer = 0 To TrackFile.Points.Count - 1
             'Data lines
-            hStr &= bgwArgs.HeaderInfo.CoordinateLocation.GetIdentityChar() 'Identity character (S,T,F,M)
+            hStr &= ExportSettings.HeaderInfo.CoordinateLocation.GetIdentityChar() 'Identity character (S,T,F,M)
             ' Every record carries the same track-line name, never a per-point name.
-            If bgwArgs.NumberOfCharsToSubtractFromNames > 0 Then
+            If ExportSettings.NumberOfCharsToSubtractFromNames > 0 Then
                 '12 characters ID, striped from record
-                hStr &= TrackFile.Name.Substring(bgwArgs.NumberOfCharsToSubtractFromNames).PadRight(15, " "c)
+                hStr &= TrackFile.Name.Substring(ExportSettings.NumberOfCharsToSubtractFromNames).PadRight(15, " "c)
             Else
                 '12 characters ID
                 hStr &= TrackFile.Name.PadRight(15, " "c)
             End If
             ' Keeps the three-character vessel column even when vessel definitions are off. A
             ' SelectedVesselCode of another length would misalign the rest of the record.
-            If bgwArgs.HeaderInfo.IsVesselDefinitionsEnabled Then
-                hStr &= bgwArgs.SelectedVesselCode 'Vessel code from P1/11 (3 char.)
+            If ExportSettings.HeaderInfo.IsVesselDefinitionsEnabled Then
+                hStr &= ExportSettings.SelectedVesselCode 'Vessel code from P1/11 (3 char.)
             Else
                 hStr &= "   "
             End If
@@ -73,8 +73,8 @@ Public Class FileToP190
             Dim GeographicPosition As Point3D = New Point3D
 
             ' If both datums are enabled, the post datum takes precedence over the survey datum.
-            If bgwArgs.HeaderInfo.IsGeodeticDatumPostEnabled Then
-                GeographicPosition = bgwArgs.HeaderInfo.GeodeticDatumPost.ToGeographic(TrackFile.Points(i).Position) 'To geodetic lat / long
+            If ExportSettings.HeaderInfo.IsGeodeticDatumPostEnabled Then
+                GeographicPosition = ExportSettings.HeaderInfo.GeodeticDatumPost.ToGeographic(TrackFile.Points(i).Position) 'To geodetic lat / long
                 ' Only X is tested for finiteness. A failed conversion writes 21 blanks so the
                 ' easting keeps its column.
                 If Values.IsFinite(GeographicPosition.X) Then
@@ -85,8 +85,8 @@ Public Class FileToP190
                 Else
                     hStr &= " ".PadLeft(21, " "c)
                 End If
-            ElseIf bgwArgs.HeaderInfo.IsGeodeticDatumSurveyEnabled Then
-                GeographicPosition = bgwArgs.HeaderInfo.GeodeticDatumSurvey.ToGeographic(TrackFile.Points(i).Position) 'To geodetic lat / long
+            ElseIf ExportSettings.HeaderInfo.IsGeodeticDatumSurveyEnabled Then
+                GeographicPosition = ExportSettings.HeaderInfo.GeodeticDatumSurvey.ToGeographic(TrackFile.Points(i).Position) 'To geodetic lat / long
                 If Values.IsFinite(GeographicPosition.X) Then
                     'Add Geodetic position
                     hStr &= FormatDMS(GeographicPosition.Y, DmsFormat.UpToHundredsOfASeconds, DmsSign.NoSignLongEasting, 2, True).PadLeft(10, " "c) 'Lat (10 char.)

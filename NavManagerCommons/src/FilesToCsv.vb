@@ -15,72 +15,72 @@ Public Class FilesToCsv
     ''' Fields are written in list order. The separator goes before every field but the first, and
     ''' CRLF after the last. An empty Fields list gives an empty result.
     ''' </summary>
-    Private Function ToCsvDocument(bgwArgs As ExportArguments) As String
+    Private Function ToCsvDocument(ExportSettings As ExportArguments) As String
         Dim Result As String = ""
-        Dim Separator As String = bgwArgs.FieldSeparator
+        Dim Separator As String = ExportSettings.FieldSeparator
         Dim EndChar As String = vbCrLf
-        If bgwArgs.AddHeaderLine Then
-            Result = String.Join(bgwArgs.FieldSeparator, bgwArgs.Fields.Select(Function(f) f.Value.ToString)) & vbCrLf
+        If ExportSettings.AddHeaderLine Then
+            Result = String.Join(ExportSettings.FieldSeparator, ExportSettings.Fields.Select(Function(f) f.Value.ToString)) & vbCrLf
         End If
-        For Each doc As XDocument In bgwArgs.TrackFiles
+        For Each doc As XDocument In ExportSettings.TrackFiles
             Dim CurrentTrack As New TrackLine(doc)
 
             For Each point As TrackPoint In CurrentTrack.Points
-                For z = 0 To bgwArgs.Fields.Count - 1
+                For z = 0 To ExportSettings.Fields.Count - 1
                     ' For example, Time, PositionX and PositionY with ";" give "time;x;y" followed
                     ' by CRLF.
-                    Separator = If(z = 0, "", bgwArgs.FieldSeparator)
-                    EndChar = If(z = bgwArgs.Fields.Count - 1, vbCrLf, "")
+                    Separator = If(z = 0, "", ExportSettings.FieldSeparator)
+                    EndChar = If(z = ExportSettings.Fields.Count - 1, vbCrLf, "")
 
                     ' Each value uses its field's FormatString with the current culture. NaN
                     ' values print as that culture's NaN symbol.
-                    Select Case bgwArgs.Fields(z).Value
+                    Select Case ExportSettings.Fields(z).Value
                         Case AvailableValues.Time
                             Result &= Separator &
-                                     point.Time.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.Time.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.EventNumber
                             Result &= Separator &
-                                     point.EventNumber.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.EventNumber.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.PositionX
                             Result &= Separator &
-                                     point.Position.X.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.Position.X.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.PositionY
                             Result &= Separator &
-                                     point.Position.Y.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.Position.Y.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.PositionZ
                             Result &= Separator &
-                                     point.Position.Z.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.Position.Z.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.MetricKP
                             ' KP is held in metres, so a non-metric field writes kilometres: 12345
                             ' becomes 12.345.
-                            Dim m = If(bgwArgs.Fields(z).IsMetric, 1, 0.001)
+                            Dim m = If(ExportSettings.Fields(z).IsMetric, 1, 0.001)
                             Result &= Separator &
-                                     (point.MetricKP * m).ToString(bgwArgs.Fields(z).FormatString) &
+                                     (point.MetricKP * m).ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.DCC
                             Result &= Separator &
-                                     point.DCC.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.DCC.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.Heading
                             Result &= Separator &
-                                     point.Heading.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.Heading.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.FishLayback
                             Result &= Separator &
-                                     point.FishLayback.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.FishLayback.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.FishOffset
                             Result &= Separator &
-                                     point.FishOffset.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.FishOffset.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.FishHeight
                             Result &= Separator &
-                                     point.FishHeight.ToString(bgwArgs.Fields(z).FormatString) &
+                                     point.FishHeight.ToString(ExportSettings.Fields(z).FormatString) &
                                      EndChar
                         Case AvailableValues.TrackName
                             ' The track name is written without formatting or quoting and repeats

@@ -38,7 +38,7 @@ Public Class FilesToDxf
     ''' order: tracks, route marks, forward then reverse grid flags, then forward then reverse
     ''' ellipsoidal flags.
     ''' </summary>
-    Private Function ToDxfDocument(bgwArgs As ExportArguments) As netDxf.DxfDocument
+    Private Function ToDxfDocument(ExportSettings As ExportArguments) As netDxf.DxfDocument
 
         'Creating Entities Collectios
         Dim DxfEntities As List(Of netDxf.Entities.EntityObject) = New List(Of EntityObject)
@@ -60,12 +60,12 @@ Public Class FilesToDxf
         Dim Pt3 As New Point3D
         Dim Pt4 As New Point3D
 
-        Dim Track As TrackProperties = bgwArgs.ExportStyle.TrackStyle
-        Dim Points As FlagTpProperties = bgwArgs.ExportStyle.RoutePointsStyle
-        Dim GridKPsFwd As FlagKpProperties = bgwArgs.ExportStyle.ForwardGridFlagStyle
-        Dim GridKPsRev As FlagKpProperties = bgwArgs.ExportStyle.ReverseGridFlagStyle
-        Dim EllipsoidKPFwd As FlagKpProperties = bgwArgs.ExportStyle.ForwardEllipsoidFlagStyle
-        Dim EllipsoidKPRev As FlagKpProperties = bgwArgs.ExportStyle.ReverseEllipsoidFlagStyle
+        Dim Track As TrackProperties = ExportSettings.ExportStyle.TrackStyle
+        Dim Points As FlagTpProperties = ExportSettings.ExportStyle.RoutePointsStyle
+        Dim GridKPsFwd As FlagKpProperties = ExportSettings.ExportStyle.ForwardGridFlagStyle
+        Dim GridKPsRev As FlagKpProperties = ExportSettings.ExportStyle.ReverseGridFlagStyle
+        Dim EllipsoidKPFwd As FlagKpProperties = ExportSettings.ExportStyle.ForwardEllipsoidFlagStyle
+        Dim EllipsoidKPRev As FlagKpProperties = ExportSettings.ExportStyle.ReverseEllipsoidFlagStyle
 
         'Text styles definitions
         Dim Font1 As New TextStyle("TrackStyle", Track.TrackFontName & ".ttf")
@@ -88,7 +88,7 @@ Public Class FilesToDxf
         DxfTextStyles.Add(Font7)
 
         'Calculate general style parameters
-        If bgwArgs.ExportStyle.IsTrackSimbolEnabled = True Then
+        If ExportSettings.ExportStyle.IsTrackSimbolEnabled = True Then
             ' Left- and right-aligned point labels are pushed clear of the symbol by half the
             ' symbol size plus half the label character width. Example: SimbolSize 2 and
             ' LabelFontWidth 1 give 1.5. Without symbols, labels sit on the point.
@@ -97,7 +97,7 @@ Public Class FilesToDxf
             LabelTextHeadingOffset = 0
         End If
 
-        For Each TrackDoc As Xml.Linq.XDocument In bgwArgs.TrackFiles
+        For Each TrackDoc As Xml.Linq.XDocument In ExportSettings.TrackFiles
             ' Automatic orientation reads each point's neighbour, so in that mode a track needs at
             ' least two points.
             Dim Tracce As New TrackLine(TrackDoc)
@@ -105,7 +105,7 @@ Public Class FilesToDxf
             DxfLayears.Add(New Layer(Tracce.Name))
 
             'Track line
-            If bgwArgs.ExportStyle.IsTrackLineEnabled = True Then
+            If ExportSettings.ExportStyle.IsTrackLineEnabled = True Then
                 'Track name label
                 If Track.IsOrientationManual = True Then
                     'Style text orientation is defined by user style settings
@@ -118,7 +118,7 @@ Public Class FilesToDxf
                 End If
 
                 'Eventually take float track height above ellipsoid
-                Dim TextLabelAbsoluteHeight As Double = If(bgwArgs.UseElevation, Tracce.Points(0).Position.Z, 0.0)
+                Dim TextLabelAbsoluteHeight As Double = If(ExportSettings.UseElevation, Tracce.Points(0).Position.Z, 0.0)
 
                 'Build text object avanced properies
                 Dim TrackNameLabel As New netDxf.Entities.Text
@@ -175,7 +175,7 @@ Public Class FilesToDxf
 
                         'Add all line nodes to the object, eventually interpolating elevation values if not available on relevant points
                         For Each pt As TrackPoint In Tracce.Points
-                            If bgwArgs.UseElevation = True Then
+                            If ExportSettings.UseElevation = True Then
                                 Line.Vertexes.Add(New netDxf.Entities.PolylineVertex(pt.Position.X, pt.Position.Y, pt.Position.Z))
                             Else
                                 ' Without UseElevation, every vertex is flattened to Z 0.
@@ -207,7 +207,7 @@ Public Class FilesToDxf
 
                             'Eventually take track height above ellipsoid from points positions
                             Dim CrossLineAbsHeight As Double
-                            If bgwArgs.UseElevation = True Then
+                            If ExportSettings.UseElevation = True Then
                                 CrossLineAbsHeight = Tracce.Points(PointIndex).Position.Z 'UOM?
                             Else
                                 CrossLineAbsHeight = 0
@@ -256,7 +256,7 @@ Public Class FilesToDxf
 
                             'Eventually take track height above ellipsoid from points positions
                             Dim CircleAbsHeight As Double
-                            If bgwArgs.UseElevation = True Then
+                            If ExportSettings.UseElevation = True Then
                                 CircleAbsHeight = Tracce.Points(PointIndex).Position.Z 'UOM?
                             Else
                                 CircleAbsHeight = 0
@@ -280,7 +280,7 @@ Public Class FilesToDxf
             End If
 
             'Labels
-            If bgwArgs.ExportStyle.IsTrackLabelEnabled = True Then
+            If ExportSettings.ExportStyle.IsTrackLabelEnabled = True Then
                 For PointIndex As Integer = 0 To Tracce.Points.Count - 1
                     If Track.IsOrientationManual = True Then
                         'Style text orientation is defined by user style settings
@@ -301,7 +301,7 @@ Public Class FilesToDxf
 
                     'Eventually take track height above ellipsoid from points positions
                     Dim PointsLabelAbsHeight As Double
-                    If bgwArgs.UseElevation = True Then
+                    If ExportSettings.UseElevation = True Then
                         PointsLabelAbsHeight = Tracce.Points(PointIndex).Position.Z 'UOM?
                     Else
                         PointsLabelAbsHeight = 0
@@ -411,7 +411,7 @@ Public Class FilesToDxf
             End If
 
             'Symbols
-            If bgwArgs.ExportStyle.IsTrackSimbolEnabled = True Then
+            If ExportSettings.ExportStyle.IsTrackSimbolEnabled = True Then
                 For PointIndex As Integer = 0 To Tracce.Points.Count - 1
                     If Track.IsOrientationManual = True Then
                         'Point is simbol label don't have a continous direction can't be aligned, user defined orientation is maintained
@@ -429,7 +429,7 @@ Public Class FilesToDxf
 
                     'Eventually take track height above ellipsoid from points positions
                     Dim PointsLabelAbsHeight As Double
-                    If bgwArgs.UseElevation = True Then
+                    If ExportSettings.UseElevation = True Then
                         PointsLabelAbsHeight = Tracce.Points(PointIndex).Position.Z 'UOM?
                     Else
                         PointsLabelAbsHeight = 0
@@ -494,8 +494,8 @@ Public Class FilesToDxf
 
         Next
 
-        If bgwArgs.ExportStyle.IsRoutePointsEnabled = True Then
-            For Each RouteDoc As Xml.Linq.XDocument In bgwArgs.RouteFiles
+        If ExportSettings.ExportStyle.IsRoutePointsEnabled = True Then
+            For Each RouteDoc As Xml.Linq.XDocument In ExportSettings.RouteFiles
                 ' Each enabled section parses the route again from the document text, so every
                 ' section works on its own Route instance.
                 Dim RotteLine As New JakRoute.Route(RouteDoc.ToString)
@@ -714,8 +714,8 @@ Public Class FilesToDxf
             Next
         End If
 
-        If bgwArgs.ExportStyle.IsForwardGridFlagEnabled = True Then
-            For Each RouteDoc As Xml.Linq.XDocument In bgwArgs.RouteFiles
+        If ExportSettings.ExportStyle.IsForwardGridFlagEnabled = True Then
+            For Each RouteDoc As Xml.Linq.XDocument In ExportSettings.RouteFiles
                 Dim RotteLine As New JakRoute.Route(RouteDoc.ToString)
                 'Create label rotte/data list
                 Dim KPToFlag As New JakRoute.RoutePoint
@@ -750,8 +750,8 @@ Public Class FilesToDxf
             Next
         End If
 
-        If bgwArgs.ExportStyle.IsReverseGridFlagEnabled = True Then
-            For Each RouteDoc As Xml.Linq.XDocument In bgwArgs.RouteFiles
+        If ExportSettings.ExportStyle.IsReverseGridFlagEnabled = True Then
+            For Each RouteDoc As Xml.Linq.XDocument In ExportSettings.RouteFiles
                 Dim RotteLine As New JakRoute.Route(RouteDoc.ToString)
                 'Create label rotte/data list
                 Dim KPToFlag As New JakRoute.RoutePoint
@@ -787,8 +787,8 @@ Public Class FilesToDxf
             Next
         End If
 
-        If bgwArgs.ExportStyle.IsForwardEllipsoidFlagEnabled = True Then
-            For Each RouteDoc As Xml.Linq.XDocument In bgwArgs.RouteFiles
+        If ExportSettings.ExportStyle.IsForwardEllipsoidFlagEnabled = True Then
+            For Each RouteDoc As Xml.Linq.XDocument In ExportSettings.RouteFiles
                 Dim RotteLine As New JakRoute.Route(RouteDoc.ToString)
                 'Create label rotte/data list
                 Dim KPToFlag As New JakRoute.RoutePoint
@@ -822,8 +822,8 @@ Public Class FilesToDxf
             Next
         End If
 
-        If bgwArgs.ExportStyle.IsReverseEllipsoidFlagEnabled = True Then
-            For Each RouteDoc As Xml.Linq.XDocument In bgwArgs.RouteFiles
+        If ExportSettings.ExportStyle.IsReverseEllipsoidFlagEnabled = True Then
+            For Each RouteDoc As Xml.Linq.XDocument In ExportSettings.RouteFiles
                 Dim RotteLine As New JakRoute.Route(RouteDoc.ToString)
                 'Create label rotte/data list
                 Dim KPToFlag As New JakRoute.RoutePoint
