@@ -38,7 +38,7 @@ Public Class FileToCoda
     ''' so columns stay aligned with the header whether or not a column is selected.
     ''' </summary>
     Private Function ToCodaDocument(ExportSettings As ExportArguments) As String
-        Dim CultureEnUs As CultureInfo = CultureInfo.InvariantCulture
+        Dim InvCult As CultureInfo = CultureInfo.InvariantCulture
         Dim hStr As String = ""
         Dim TrackFile As TrackLine = New TrackLine(ExportSettings.TrackFile)
         ' The header always names all 11 columns, whatever columns are selected. The field order
@@ -62,7 +62,7 @@ Public Class FileToCoda
             ' The time column has no switch and is written for every point.
             hStr &= FormatPosixTime(ThisPoint.Time)
             If ExportSettings.Fields.EventNumber Then
-                hStr &= Constants.vbTab & ThisPoint.EventNumber.ToString(CultureEnUs) 'CoDA fix no
+                hStr &= Constants.vbTab & ThisPoint.EventNumber.ToString(InvCult) 'CoDA fix no
             Else
                 ' A "*" marks a field that is not selected, keeping its column position.
                 hStr &= Constants.vbTab & "*" 'CoDA fix no
@@ -73,7 +73,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.Position.X) Then
                     hStr &= Constants.vbTab & "*" 'CoDA easting
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.Position.X.ToString("0.00", CultureEnUs) 'CoDA easting
+                    hStr &= Constants.vbTab & ThisPoint.Position.X.ToString("0.00", InvCult) 'CoDA easting
                 End If
             Else
                 hStr &= Constants.vbTab & "*" 'CoDA easting
@@ -82,7 +82,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.Position.Y) Then
                     hStr &= Constants.vbTab & "*" 'CoDA northing
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.Position.Y.ToString("0.00", CultureEnUs) 'CoDA northing
+                    hStr &= Constants.vbTab & ThisPoint.Position.Y.ToString("0.00", InvCult) 'CoDA northing
                 End If
             Else
                 hStr &= Constants.vbTab & "*" 'CoDA northing 
@@ -93,7 +93,7 @@ Public Class FileToCoda
                     hStr &= Constants.vbTab & "*" 'CoDA heading 
                 Else
                     ' Heading uses three decimals, while the distance fields use two.
-                    hStr &= Constants.vbTab & ThisPoint.Heading.ToString("0.000", CultureEnUs) 'CoDA heading
+                    hStr &= Constants.vbTab & ThisPoint.Heading.ToString("0.000", InvCult) 'CoDA heading
                 End If
             Else
                 hStr &= Constants.vbTab & "*" 'CoDA heading 
@@ -104,7 +104,7 @@ Public Class FileToCoda
                 Else
                     ' MetricKP is in metres and is written in kilometres with five decimals. For
                     ' example, 12345.6 m becomes "12.34560".
-                    hStr &= Constants.vbTab & (ThisPoint.MetricKP / 1000).ToString("0.00000", CultureEnUs)
+                    hStr &= Constants.vbTab & (ThisPoint.MetricKP / 1000).ToString("0.00000", InvCult)
                 End If
             Else
                 hStr &= Constants.vbTab & "*"
@@ -113,7 +113,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.DCC) Then
                     hStr &= Constants.vbTab & "*"
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.DCC.ToString("0.00", CultureEnUs)
+                    hStr &= Constants.vbTab & ThisPoint.DCC.ToString("0.00", InvCult)
                 End If
             Else
                 hStr &= Constants.vbTab & "*"
@@ -122,7 +122,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.FishLayback) Then
                     hStr &= Constants.vbTab & "*"
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.FishLayback.ToString("0.00", CultureEnUs)
+                    hStr &= Constants.vbTab & ThisPoint.FishLayback.ToString("0.00", InvCult)
                 End If
             Else
                 hStr &= Constants.vbTab & "*"
@@ -131,7 +131,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.FishOffset) Then
                     hStr &= Constants.vbTab & "*"
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.FishOffset.ToString("0.00", CultureEnUs)
+                    hStr &= Constants.vbTab & ThisPoint.FishOffset.ToString("0.00", InvCult)
                 End If
             Else
                 hStr &= Constants.vbTab & "*"
@@ -140,7 +140,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.FishHeight) Then
                     hStr &= Constants.vbTab & "*"
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.FishHeight.ToString("0.00", CultureEnUs)
+                    hStr &= Constants.vbTab & ThisPoint.FishHeight.ToString("0.00", InvCult)
                 End If
             Else
                 hStr &= Constants.vbTab & "*"
@@ -151,7 +151,7 @@ Public Class FileToCoda
                 If Double.IsNaN(ThisPoint.Position.Z) Then
                     hStr &= Constants.vbTab & "*"
                 Else
-                    hStr &= Constants.vbTab & ThisPoint.Position.Z.ToString("0.00", CultureEnUs)
+                    hStr &= Constants.vbTab & ThisPoint.Position.Z.ToString("0.00", InvCult)
                 End If
             Else
                 hStr &= Constants.vbTab & "*"

@@ -39,7 +39,7 @@ Public Class FileToP190
     ''' never cut, so a longer value shifts every column after it.
     ''' </summary>
     Private Function ToP190Document(ExportSettings As ExportArguments) As String
-        Dim CultureEnUs As CultureInfo = CultureInfo.InvariantCulture
+        Dim InvCult As CultureInfo = CultureInfo.InvariantCulture
 
         Dim hStr As String = ""
         Dim TrackFile As New TrackLine(ExportSettings.TrackFile)
@@ -68,7 +68,7 @@ Public Class FileToP190
             Else
                 hStr &= "   "
             End If
-            hStr &= (TrackFile.Points(i).EventNumber).ToString(CultureEnUs).PadLeft(6, " "c) 'Serial number (6 char.)
+            hStr &= (TrackFile.Points(i).EventNumber).ToString(InvCult).PadLeft(6, " "c) 'Serial number (6 char.)
 
             Dim GeographicPosition As Point3D = New Point3D
 

@@ -277,27 +277,27 @@ Public Class FlagKpProperties
     ''' written as "R|G|B", for example "255|0|0" for red.
     ''' </summary>
     Public Function ToXmlDocument() As XDocument
-        Dim cultureEN As CultureInfo
+        Dim InvCult As CultureInfo
 
-        cultureEN = CultureInfo.InvariantCulture
+        InvCult = CultureInfo.InvariantCulture
 
         Dim XDoc As XDocument
         Dim XEle As XElement
 
         XDoc = New XDocument()
         XEle = New XElement("FlagKpProperties")
-        XEle.Add(New XElement("Interval", Me.Interval.ToString(cultureEN)))
-        XEle.Add(New XElement("Offset", Me.Offset.ToString(cultureEN)))
+        XEle.Add(New XElement("Interval", Me.Interval.ToString(InvCult)))
+        XEle.Add(New XElement("Offset", Me.Offset.ToString(InvCult)))
         XEle.Add(New XElement("FontName", Me.FontName))
-        XEle.Add(New XElement("FontSize", Me.FontSize.ToString(cultureEN)))
-        XEle.Add(New XElement("Decimals", Me.Decimals.ToString(cultureEN)))
+        XEle.Add(New XElement("FontSize", Me.FontSize.ToString(InvCult)))
+        XEle.Add(New XElement("Decimals", Me.Decimals.ToString(InvCult)))
         XEle.Add(New XElement("ShapeType", Me.ShapeType.ToString))
-        XEle.Add(New XElement("ShapeWidth", Me.ShapeWidth.ToString(cultureEN)))
-        XEle.Add(New XElement("ShapeHeight", Me.ShapeHeight.ToString(cultureEN)))
+        XEle.Add(New XElement("ShapeWidth", Me.ShapeWidth.ToString(InvCult)))
+        XEle.Add(New XElement("ShapeHeight", Me.ShapeHeight.ToString(InvCult)))
         XEle.Add(New XElement("Rotation", Me.Rotation.ToString))
         XEle.Add(New XElement("Side", Me.Side.ToString))
         ' The alpha channel is not saved, so a transparent colour reloads as opaque.
-        XEle.Add(New XElement("FlagColor", Me.FlagColor.R.ToString(cultureEN) + "|" + Me.FlagColor.G.ToString(cultureEN) + "|" + Me.FlagColor.B.ToString(cultureEN)))
+        XEle.Add(New XElement("FlagColor", Me.FlagColor.R.ToString(InvCult) + "|" + Me.FlagColor.G.ToString(InvCult) + "|" + Me.FlagColor.B.ToString(InvCult)))
         XDoc.Add(XEle)
         XDoc.Declaration = New XDeclaration("1.0", "utf-8", "yes")
         Return XDoc

@@ -258,7 +258,7 @@ Public Class TrackProperties
     Public Function ToXmlDocument() As XDocument
         ' Invariant culture keeps '.' as the decimal separator on every machine, so 10.5 is
         ' written as "10.5" and not "10,5".
-        Dim nfi As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim InvCult As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
         Dim sDoc As New XDocument
 
@@ -268,36 +268,36 @@ Public Class TrackProperties
         ' Element names must match the ones the XML constructor looks up. A renamed tag is
         ' read back as its default.
         rootElement.Add(New XElement("TrackFontName", TrackFontName))
-        rootElement.Add(New XElement("TrackFontHeight", TrackFontHeight.ToString(nfi)))
-        rootElement.Add(New XElement("TrackFontWidth", TrackFontWidth.ToString(nfi)))
+        rootElement.Add(New XElement("TrackFontHeight", TrackFontHeight.ToString(InvCult)))
+        rootElement.Add(New XElement("TrackFontWidth", TrackFontWidth.ToString(InvCult)))
         ' Enums are saved by member name, not by number. Renaming an enum member makes older
         ' documents fall back to the default.
         rootElement.Add(New XElement("TrackFontAlign", TrackFontAlign.ToString))
 
         rootElement.Add(New XElement("TrackStyle", TrackStyle.ToString))
-        rootElement.Add(New XElement("TrackSize", TrackSize.ToString(nfi)))
+        rootElement.Add(New XElement("TrackSize", TrackSize.ToString(InvCult)))
         ' Colour is saved as decimal "R|G|B" with alpha dropped, so opaque red becomes
         ' "255|0|0".
-        rootElement.Add(New XElement("TrackColor", TrackColor.R.ToString(nfi) & "|" & TrackColor.G.ToString(nfi) & "|" & TrackColor.B.ToString(nfi)))
+        rootElement.Add(New XElement("TrackColor", TrackColor.R.ToString(InvCult) & "|" & TrackColor.G.ToString(InvCult) & "|" & TrackColor.B.ToString(InvCult)))
 
         rootElement.Add(New XElement("LabelFontName", LabelFontName))
-        rootElement.Add(New XElement("LabelFontHeight", LabelFontHeight.ToString(nfi)))
-        rootElement.Add(New XElement("LabelFontWidth", LabelFontWidth.ToString(nfi)))
+        rootElement.Add(New XElement("LabelFontHeight", LabelFontHeight.ToString(InvCult)))
+        rootElement.Add(New XElement("LabelFontWidth", LabelFontWidth.ToString(InvCult)))
         rootElement.Add(New XElement("LabelFontAlign", LabelFontAlign.ToString))
 
-        rootElement.Add(New XElement("LabelStep", LabelStep.ToString(nfi)))
+        rootElement.Add(New XElement("LabelStep", LabelStep.ToString(InvCult)))
         rootElement.Add(New XElement("LabelStyle", LabelStyle.ToString))
         ' The format string is stored verbatim, so "0" is written as "0".
         rootElement.Add(New XElement("LabelFormat", LabelFormat))
-        rootElement.Add(New XElement("LabelColor", LabelColor.R.ToString(nfi) & "|" & LabelColor.G.ToString(nfi) & "|" & LabelColor.B.ToString(nfi)))
+        rootElement.Add(New XElement("LabelColor", LabelColor.R.ToString(InvCult) & "|" & LabelColor.G.ToString(InvCult) & "|" & LabelColor.B.ToString(InvCult)))
 
         rootElement.Add(New XElement("SimbolStyle", SimbolStyle.ToString))
-        rootElement.Add(New XElement("SimbolSize", SimbolSize.ToString(nfi)))
-        rootElement.Add(New XElement("SimbolStep", SimbolStep.ToString(nfi)))
-        rootElement.Add(New XElement("SimbolColor", SimbolColor.R.ToString(nfi) & "|" & SimbolColor.G.ToString(nfi) & "|" & SimbolColor.B.ToString(nfi)))
+        rootElement.Add(New XElement("SimbolSize", SimbolSize.ToString(InvCult)))
+        rootElement.Add(New XElement("SimbolStep", SimbolStep.ToString(InvCult)))
+        rootElement.Add(New XElement("SimbolColor", SimbolColor.R.ToString(InvCult) & "|" & SimbolColor.G.ToString(InvCult) & "|" & SimbolColor.B.ToString(InvCult)))
 
         rootElement.Add(New XElement("IsOrientationManual", IsOrientationManual.ToString))
-        rootElement.Add(New XElement("OrientationAngle", OrientationAngle.ToString(nfi)))
+        rootElement.Add(New XElement("OrientationAngle", OrientationAngle.ToString(InvCult)))
 
 
         sDoc.Add(rootElement)
