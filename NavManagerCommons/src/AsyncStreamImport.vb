@@ -68,7 +68,7 @@ Public Class AsyncStreamImport
             Dim Value As Double
             Dim CurrentTrack As New TrackLine
             Dim CurrentPoint As TrackPoint
-            Dim intValue As String, Timestring As String
+            Dim EventString As String, Timestring As String
             Dim date1 As DateTime
             While currentLine <> "" And Not Reader.EndOfStream
                 currentLine = Reader.ReadLine
@@ -125,11 +125,11 @@ Public Class AsyncStreamImport
                         ' The first five characters of the event field are dropped before parsing,
                         ' so the field must be at least five characters long.
                         If Settings.EventFormat = ParseSettings.EventFormatings.GeotraceLog Then
-                            intValue = fields(Settings.FieldEvent - 1).Substring(5)
+                            EventString = fields(Settings.FieldEvent - 1).Substring(5)
                         Else
-                            intValue = fields(Settings.FieldEvent - 1)
+                            EventString = fields(Settings.FieldEvent - 1)
                         End If
-                        If Double.TryParse(intValue, Value) Then
+                        If Double.TryParse(EventString, Value) Then
                             ' CInt rounds half to even, so 12.5 becomes 12 and 13.5 becomes 14.
                             CurrentPoint.EventNumber = CInt(Value)
                         Else
@@ -287,7 +287,7 @@ Public Class AsyncStreamImport
     Private Function P190ToTracks(FileToParse As Stream, Year190 As Integer) As List(Of TrackLine)
 
 
-        Dim Result As String = ""
+        Dim FilePrefix As String = ""
         Dim TrackList As New List(Of TrackLine)
         Using Reader As New StreamReader(FileToParse)
 
@@ -295,7 +295,7 @@ Public Class AsyncStreamImport
 
             Dim CurrentTrack As New TrackLine
             Dim CurrentPoint As TrackPoint
-            Dim LineType, Namedec, NameSTR, PointString, stringZ As String
+            Dim LineType, LineName, CoordString, PointString, stringZ As String
             Dim Charcount As Integer
             Dim Value As Double
             Dim intValue As Integer
@@ -312,12 +312,12 @@ Public Class AsyncStreamImport
                         If currentLine.Length > 32 Then
                             ' The file name runs from the 33rd character to the end and is cleaned
                             ' like line names. It prefixes every track read after this header.
-                            Result = currentLine.Substring(32)
-                            Result = Result.Replace(".", "-")
-                            Result = Text.RegularExpressions.Regex.Replace(Result, "[^\w\-]", "")
-                            Result = Result.Trim
+                            FilePrefix = currentLine.Substring(32)
+                            FilePrefix = FilePrefix.Replace(".", "-")
+                            FilePrefix = Text.RegularExpressions.Regex.Replace(FilePrefix, "[^\w\-]", "")
+                            FilePrefix = FilePrefix.Trim
                         Else
-                            Result = ""
+                            FilePrefix = ""
                         End If
                     End If
                 Else
@@ -328,25 +328,25 @@ Public Class AsyncStreamImport
                     If Charcount = 80 Or Charcount = 79 Then 'regular data
                         ' Offsets are zero-based: line name 1–12, easting 46–54, northing 55–63,
                         ' depth 64–69, day-of-year 70–72, time 73–78.
-                        Namedec = currentLine.Substring(1, 12)
+                        LineName = currentLine.Substring(1, 12)
                         PointString = currentLine.Substring(19, 6)
                         stringZ = currentLine.Substring(64, 6)
 
-                        NameSTR = currentLine.Substring(46, 9)
+                        CoordString = currentLine.Substring(46, 9)
                         ' The string is built as the year, then the three-digit day-of-year, then
                         ' HHMMSS, and is parsed below with an empty format.
                         Timestring = Year190 & currentLine.Substring(70, 3)
 
                         Timestring = Timestring & currentLine.Substring(73, 6)
 
-                        If Double.TryParse(NameSTR, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
+                        If Double.TryParse(CoordString, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                             CurrentPoint.Position.X = Value
                         Else
                             CurrentPoint.Position.X = 0
                         End If
 
-                        NameSTR = currentLine.Substring(55, 9)
-                        If Double.TryParse(NameSTR, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
+                        CoordString = currentLine.Substring(55, 9)
+                        If Double.TryParse(CoordString, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                             CurrentPoint.Position.Y = Value
                         Else
                             CurrentPoint.Position.Y = 0
@@ -371,14 +371,14 @@ Public Class AsyncStreamImport
                             CurrentPoint.Time = Date.Now
                         End If
 
-                        Namedec = Namedec.Replace(".", "-")
-                        Namedec = Text.RegularExpressions.Regex.Replace(Namedec, "[^\w\-]", "")
-                        Namedec = Namedec.Trim
+                        LineName = LineName.Replace(".", "-")
+                        LineName = Text.RegularExpressions.Regex.Replace(LineName, "[^\w\-]", "")
+                        LineName = LineName.Trim
                         If CurrentTrack.Name = "" Then
-                            CurrentTrack.Name = Result & Namedec
+                            CurrentTrack.Name = FilePrefix & LineName
                             CurrentTrack.Points.Add(CurrentPoint)
 
-                        ElseIf CurrentTrack.Name = Result & Namedec Then
+                        ElseIf CurrentTrack.Name = FilePrefix & LineName Then
                             CurrentTrack.Points.Add(CurrentPoint)
                         Else
 
@@ -390,7 +390,7 @@ Public Class AsyncStreamImport
                                 NewTrackLine.Points.Add(CurrentTrack.Points(i))
                             Next
                             TrackList.Add(NewTrackLine)
-                            CurrentTrack.Name = Result & Namedec
+                            CurrentTrack.Name = FilePrefix & LineName
                             CurrentTrack.Points.Clear()
                             CurrentTrack.Points.Add(CurrentPoint)
                         End If
