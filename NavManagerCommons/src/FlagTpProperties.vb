@@ -27,10 +27,10 @@ Public Class FlagTpProperties
     Private iShapeSize As Double = 25.0
     Private iIsShapeAlign As Boolean = False
     Private iIsInfoEnable As Boolean = False
-    Private iInfoGdec As Integer = 2
-    Private iInfoEdec As Integer = 2
-    Private iInfoEformat As JakStringFormats.Formattings.DmsFormat = JakStringFormats.Formattings.DmsFormat.SMD
-    Private iInfoEsign As JakStringFormats.Formattings.DmsSign = JakStringFormats.Formattings.DmsSign.AppendNWSE_PrependMinus
+    Private iDegreeDecimals As Integer = 2
+    Private iMetricDecimals As Integer = 2
+    Private iDegreeFormat As JakStringFormats.Formattings.DmsFormat = JakStringFormats.Formattings.DmsFormat.SMD
+    Private iDegreeSign As JakStringFormats.Formattings.DmsSign = JakStringFormats.Formattings.DmsSign.AppendNWSE_PrependMinus
     Private iShapeType As MarkType = MarkType.Circle
     Private iRteColor As System.Windows.Media.Color = System.Windows.Media.Colors.Black
     Private iTPColor As System.Windows.Media.Color = System.Windows.Media.Colors.Black
@@ -83,40 +83,40 @@ Public Class FlagTpProperties
 
     Public Property DegreeDecimals() As Integer
         Get
-            Return iInfoGdec
+            Return iDegreeDecimals
         End Get
         Set(ByVal Value As Integer)
-            iInfoGdec = Value
+            iDegreeDecimals = Value
         End Set
     End Property
 
 
     Public Property MetricDecimals() As Integer
         Get
-            Return iInfoEdec
+            Return iMetricDecimals
         End Get
         Set(ByVal Value As Integer)
-            iInfoEdec = Value
+            iMetricDecimals = Value
         End Set
     End Property
 
 
     Public Property DegreeFormat() As JakStringFormats.Formattings.DmsFormat
         Get
-            Return iInfoEformat
+            Return iDegreeFormat
         End Get
         Set(ByVal Value As JakStringFormats.Formattings.DmsFormat)
-            iInfoEformat = Value
+            iDegreeFormat = Value
         End Set
     End Property
 
 
     Public Property DegreeSign() As JakStringFormats.Formattings.DmsSign
         Get
-            Return iInfoEsign
+            Return iDegreeSign
         End Get
         Set(ByVal Value As JakStringFormats.Formattings.DmsSign)
-            iInfoEsign = Value
+            iDegreeSign = Value
         End Set
     End Property
 
@@ -170,10 +170,10 @@ Public Class FlagTpProperties
                 Try : iShapeSize = Double.Parse(.Element("ShapeSize").Value, System.Globalization.CultureInfo.InvariantCulture) : Catch ex As Exception : iShapeSize = 25.0 : End Try
                 Try : iIsShapeAlign = .Element("IsShapeAlign").Value : Catch ex As Exception : iIsShapeAlign = False : End Try
                 Try : iIsInfoEnable = .Element("IsInfoEnable").Value : Catch ex As Exception : iIsInfoEnable = False : End Try
-                Try : iInfoGdec = .Element("DegreeDecimals").Value : Catch ex As Exception : iInfoGdec = 2 : End Try
-                Try : iInfoEdec = .Element("MetricDecimals").Value : Catch ex As Exception : iInfoEdec = 2 : End Try
-                Try : iInfoEformat = System.Enum.Parse(GetType(JakStringFormats.Formattings.DmsFormat), .Element("DegreeFormat").Value) : Catch ex As Exception : iInfoEformat = JakStringFormats.Formattings.DmsFormat.SMD : End Try
-                Try : iInfoEsign = System.Enum.Parse(GetType(JakStringFormats.Formattings.DmsSign), .Element("DegreeSign").Value) : Catch ex As Exception : iInfoEsign = JakStringFormats.Formattings.DmsSign.AppendNWSE_PrependMinus : End Try
+                Try : iDegreeDecimals = .Element("DegreeDecimals").Value : Catch ex As Exception : iDegreeDecimals = 2 : End Try
+                Try : iMetricDecimals = .Element("MetricDecimals").Value : Catch ex As Exception : iMetricDecimals = 2 : End Try
+                Try : iDegreeFormat = System.Enum.Parse(GetType(JakStringFormats.Formattings.DmsFormat), .Element("DegreeFormat").Value) : Catch ex As Exception : iDegreeFormat = JakStringFormats.Formattings.DmsFormat.SMD : End Try
+                Try : iDegreeSign = System.Enum.Parse(GetType(JakStringFormats.Formattings.DmsSign), .Element("DegreeSign").Value) : Catch ex As Exception : iDegreeSign = JakStringFormats.Formattings.DmsSign.AppendNWSE_PrependMinus : End Try
                 ' Stored as "R|G|B", so alpha is never saved and always loads as 255. With a
                 ' part count other than three, the colour keeps its current value without an
                 ' exception; a part that is not a number or is over 255 makes CByte throw, and
