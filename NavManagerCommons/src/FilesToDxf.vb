@@ -45,13 +45,12 @@ Public Class FilesToDxf
         Dim DxfTextStyles As List(Of TextStyle) = New List(Of TextStyle)
         ' Holds one layer per track and per route, plus one per enabled flag kind and route;
         ' entities get fresh Layer objects carrying the same names.
-        Dim DxfLayears As List(Of Layer) = New List(Of Layer)
+        Dim DxfLayers As List(Of Layer) = New List(Of Layer)
 
         Dim StringLabel As String
-        ' EventNumberStart holds the previous point's event number and EventNumberFirst the
-        ' current one's; both feed the label and symbol filter.
-        Dim EventNumberStart As Integer
-        Dim EventNumberFirst As Integer
+        ' Both event numbers feed the label and symbol filter.
+        Dim PreviousEventNumber As Integer
+        Dim CurrentEventNumber As Integer
         Dim HeadingDegree As Double
         Dim LabelTextHeading As Double
         Dim LabelTextHeadingOffset As Double
@@ -102,7 +101,7 @@ Public Class FilesToDxf
             ' least two points.
             Dim Tracce As New TrackLine(TrackDoc)
 
-            DxfLayears.Add(New Layer(Tracce.Name))
+            DxfLayers.Add(New Layer(Tracce.Name))
 
             'Track line
             If ExportSettings.ExportStyle.IsTrackLineEnabled = True Then
@@ -312,18 +311,18 @@ Public Class FilesToDxf
                         ' A first point with an event number of zero or below is treated as event
                         ' 0, which always passes the step test, so such a point is always
                         ' labelled.
-                        EventNumberFirst = Tracce.Points(PointIndex).EventNumber
-                        If EventNumberFirst > 0 Then
-                            EventNumberStart = EventNumberFirst
+                        CurrentEventNumber = Tracce.Points(PointIndex).EventNumber
+                        If CurrentEventNumber > 0 Then
+                            PreviousEventNumber = CurrentEventNumber
                         Else
-                            EventNumberStart = 0
-                            EventNumberFirst = 0
+                            PreviousEventNumber = 0
+                            CurrentEventNumber = 0
                         End If
                     Else
-                        EventNumberFirst = Tracce.Points(PointIndex).EventNumber
+                        CurrentEventNumber = Tracce.Points(PointIndex).EventNumber
                         ' From the second point on, the previous point's event number is kept so
                         ' that repeats can be skipped.
-                        EventNumberStart = Tracce.Points(PointIndex - 1).EventNumber
+                        PreviousEventNumber = Tracce.Points(PointIndex - 1).EventNumber
                     End If
 
                     'Fotmat label for label content and formatting style
@@ -348,7 +347,7 @@ Public Class FilesToDxf
                     End Select
 
                     'Label only if event number is rounded to the interval specified
-                    If (EventNumberFirst Mod Track.LabelStep = 0) And ((PointIndex = 0) OrElse EventNumberFirst <> EventNumberStart) Then
+                    If (CurrentEventNumber Mod Track.LabelStep = 0) And ((PointIndex = 0) OrElse CurrentEventNumber <> PreviousEventNumber) Then
                         ' Reached only when the event number is a multiple of LabelStep and
                         ' differs from the previous point's, so a repeated event number gets one
                         ' label. Example with LabelStep 10 and events 9, 10, 10, 20: labels go on
@@ -437,20 +436,20 @@ Public Class FilesToDxf
 
                     'Retrieve current point event number label and calculate start for ancor distance
                     If PointIndex = 0 Then
-                        EventNumberFirst = Tracce.Points(PointIndex).EventNumber
-                        If EventNumberFirst > 0 Then
-                            EventNumberStart = EventNumberFirst
+                        CurrentEventNumber = Tracce.Points(PointIndex).EventNumber
+                        If CurrentEventNumber > 0 Then
+                            PreviousEventNumber = CurrentEventNumber
                         Else
-                            EventNumberStart = 0
-                            EventNumberFirst = 0
+                            PreviousEventNumber = 0
+                            CurrentEventNumber = 0
                         End If
                     Else
-                        EventNumberFirst = Tracce.Points(PointIndex).EventNumber
-                        EventNumberStart = Tracce.Points(PointIndex - 1).EventNumber
+                        CurrentEventNumber = Tracce.Points(PointIndex).EventNumber
+                        PreviousEventNumber = Tracce.Points(PointIndex - 1).EventNumber
                     End If
 
                     'Label only if event number is rounded to the interval specified
-                    If (EventNumberFirst Mod Track.LabelStep = 0) And ((PointIndex = 0) OrElse EventNumberFirst <> EventNumberStart) Then
+                    If (CurrentEventNumber Mod Track.LabelStep = 0) And ((PointIndex = 0) OrElse CurrentEventNumber <> PreviousEventNumber) Then
                         ' Symbols use the same event-number filter as labels, so both land on the
                         ' same points.
                         Select Case Track.SimbolStyle
@@ -500,7 +499,7 @@ Public Class FilesToDxf
                 ' section works on its own Route instance.
                 Dim RotteLine As New JakRoute.Route(RouteDoc.ToString)
                 'Adds the route line segments
-                DxfLayears.Add(New Layer(RotteLine.Name))
+                DxfLayers.Add(New Layer(RotteLine.Name))
                 For Each Segment As JakRoute.RouteSegment In RotteLine.ComputedSegments
                     If Segment.IsLine Then
                         Dim RouteLine As New Entities.Line
@@ -720,7 +719,7 @@ Public Class FilesToDxf
                 'Create label rotte/data list
                 Dim KPToFlag As New JakRoute.RoutePoint
                 'Add total layer of Grid KPs
-                DxfLayears.Add(New Layer(RotteLine.Name & " Forward grid KPs"))
+                DxfLayers.Add(New Layer(RotteLine.Name & " Forward grid KPs"))
                 ' Flags go at every Interval from KP 0 up to the route end KP rounded down;
                 ' Interval must be positive. Example: end KP 2345.6 and Interval 500 give flags at
                 ' 0, 500, 1000, 1500 and 2000, and one more at 2345.6 after the loop.
@@ -756,7 +755,7 @@ Public Class FilesToDxf
                 'Create label rotte/data list
                 Dim KPToFlag As New JakRoute.RoutePoint
                 'Add total layer of Grid KPs
-                DxfLayears.Add(New Layer(RotteLine.Name & " Reverse grid KPs"))
+                DxfLayers.Add(New Layer(RotteLine.Name & " Reverse grid KPs"))
                 ' The loop bound comes from the forward grid end KP, while each flag is looked up
                 ' by reverse grid KP; Interval must be positive.
                 Dim Shape As List(Of EntityObject)
@@ -796,7 +795,7 @@ Public Class FilesToDxf
                 If RotteLine.IsRouteLoaded = JakRoute.Route.LoadingStatus.Completed Then
                     ' Ellipsoidal flags are drawn only for routes whose loading completed; grid
                     ' flags and waypoint marks are drawn without this check.
-                    DxfLayears.Add(New Layer(RotteLine.Name & " Forward ellipsoidical KPs"))
+                    DxfLayers.Add(New Layer(RotteLine.Name & " Forward ellipsoidical KPs"))
                     Dim Shape As List(Of EntityObject)
                     'Create Forward Ellipsoidal KP Flags
                     For i As Integer = 0 To CInt(Math.Floor(RotteLine.ComputedSegments.Item(RotteLine.ComputedSegments.Count - 1).EndPoint.ForwardEllipsoidKP)) Step EllipsoidKPFwd.Interval
@@ -829,7 +828,7 @@ Public Class FilesToDxf
                 Dim KPToFlag As New JakRoute.RoutePoint
                 'Add total layer of Grid KPs
                 If RotteLine.IsRouteLoaded = JakRoute.Route.LoadingStatus.Completed Then
-                    DxfLayears.Add(New Layer(RotteLine.Name & " Reverse ellipsoidical KPs"))
+                    DxfLayers.Add(New Layer(RotteLine.Name & " Reverse ellipsoidical KPs"))
                     Dim Shape As List(Of EntityObject)
                     'Create Reverse Ellipsoidal KP Flags
                     For i As Integer = 0 To CInt(Math.Floor(RotteLine.ComputedSegments.Item(RotteLine.ComputedSegments.Count - 1).EndPoint.ForwardEllipsoidKP)) Step EllipsoidKPRev.Interval
@@ -875,7 +874,7 @@ Public Class FilesToDxf
             Dxf.TextStyles.Add(Style)
         Next
 
-        For Each layeritem As Layer In DxfLayears
+        For Each layeritem As Layer In DxfLayers
             Dxf.Layers.Add(layeritem)
         Next
 
