@@ -49,11 +49,11 @@ Public Class NavProject
     ''' </summary>
     Public Function ToXmlDocument() As Xml.Linq.XDocument
         Dim doc As XDocument = New XDocument()
-        Dim guml As XElement = New XElement("NavProject")
-        guml.Add(New XElement("Name", Name))
-        guml.Add(ProjectCRS.ToXml)
+        Dim rootElement As XElement = New XElement("NavProject")
+        rootElement.Add(New XElement("Name", Name))
+        rootElement.Add(ProjectCRS.ToXml)
 
-        doc.Add(guml)
+        doc.Add(rootElement)
         doc.Declaration = New XDeclaration("1.0", "UTF-8", "yes")
 
         Return doc
@@ -63,26 +63,26 @@ Public Class NavProject
     ''' Projection element leaves that property unset too.
     ''' </summary>
     Public Sub New(ByVal ProjectFile As XDocument)
-        Dim gumlEle As XElement = ProjectFile.Root
+        Dim rootElement As XElement = ProjectFile.Root
         Try
-            Name = gumlEle.Element("Name").Value
+            Name = rootElement.Element("Name").Value
         Catch ex As Exception
         End Try
 
         Try
-            ProjectCRS = Projections.FromXml(gumlEle.Element("Projection"))
+            ProjectCRS = Projections.FromXml(rootElement.Element("Projection"))
         Catch ex As Exception
         End Try
     End Sub
     Public Sub New(ByVal ProjectFile As XDocument, BaseFolder As String)
-        Dim gumlEle As XElement = ProjectFile.Root
+        Dim rootElement As XElement = ProjectFile.Root
         Try
-            Name = gumlEle.Element("Name").Value
+            Name = rootElement.Element("Name").Value
         Catch ex As Exception
         End Try
 
         Try
-            ProjectCRS = Projections.FromXml(gumlEle.Element("Projection"))
+            ProjectCRS = Projections.FromXml(rootElement.Element("Projection"))
         Catch ex As Exception
         End Try
 
