@@ -198,9 +198,9 @@ Public Class P190PointIdentity
         End Try
         Dim s As String
         Try
-            s = (value.Element("SelectedIdentity").Value)
+            s = value.Element("SelectedIdentity").Value
         Catch ex As Exception
-            s = (PointID.CentreOfSource.ToString)
+            s = PointID.CentreOfSource.ToString
         End Try
         Select Case s
             Case PointID.CentreOfSource.ToString

@@ -68,7 +68,7 @@ Public Class FileToP190
             Else
                 hStr &= "   "
             End If
-            hStr &= (TrackFile.Points(i).EventNumber).ToString(InvCult).PadLeft(6, " "c) 'Serial number (6 char.)
+            hStr &= TrackFile.Points(i).EventNumber.ToString(InvCult).PadLeft(6, " "c) 'Serial number (6 char.)
 
             Dim GeographicPosition As Point3D = New Point3D
 

@@ -370,13 +370,13 @@ Public Class FilesToDxf
                                 LabelLocation = Geometry.RangeBearing(Tracce.Points(PointIndex).Position, LabelTextHeadingOffset, LabelTextHeading)
                             Case TrackProperties.FontAlignements.CenterTop
                                 LabelObject.Alignment = netDxf.Entities.TextAlignment.TopCenter
-                                LabelLocation = (Tracce.Points(PointIndex).Position)
+                                LabelLocation = Tracce.Points(PointIndex).Position
                             Case TrackProperties.FontAlignements.CenterCenter
                                 LabelObject.Alignment = netDxf.Entities.TextAlignment.MiddleCenter
-                                LabelLocation = (Tracce.Points(PointIndex).Position)
+                                LabelLocation = Tracce.Points(PointIndex).Position
                             Case TrackProperties.FontAlignements.CenterBottom
                                 LabelObject.Alignment = netDxf.Entities.TextAlignment.BottomCenter
-                                LabelLocation = (Tracce.Points(PointIndex).Position)
+                                LabelLocation = Tracce.Points(PointIndex).Position
                             Case TrackProperties.FontAlignements.RightTop
                                 LabelObject.Alignment = netDxf.Entities.TextAlignment.TopRight
                                 LabelLocation = Geometry.RangeBearing(Tracce.Points(PointIndex).Position, LabelTextHeadingOffset, Angles.AngleFit2Pi(LabelTextHeading + Math.PI))
@@ -389,7 +389,7 @@ Public Class FilesToDxf
                             Case Else
                                 ' Unknown alignments are centred on the point with no offset.
                                 LabelObject.Alignment = netDxf.Entities.TextAlignment.MiddleCenter
-                                LabelLocation = (Tracce.Points(PointIndex).Position)
+                                LabelLocation = Tracce.Points(PointIndex).Position
                         End Select
 
                         'Build text object avanced properies
@@ -1068,7 +1068,7 @@ Public Class FilesToDxf
         Dim HasReverseKP As Boolean = Values.IsFinite(BasePoint.ReverseEllipsoidKP)
 
         'Name
-        FormatRoutePointInformations = (BasePoint.Name)
+        FormatRoutePointInformations = BasePoint.Name
 
         If Style.IsInfoEnable = True Then
             'Coordinates
